@@ -1,0 +1,8 @@
+''' <summary>
+''' Values follow declaration order from zero, so reordering renumbers members.
+''' </summary>
+Public Enum MSApplications
+    WORD
+    ACCESS
+    EXCEL
+End Enum
