@@ -92,6 +92,7 @@ Public Class NOISEventManager
                     End If
 
                     ' Pop the listener off the stack.
+                    objListener = Me.ActiveListener
                     mobjListenerStack.Remove(1)
 
                     ' Activate current active listener (after pop) 

@@ -1,0 +1,36 @@
+' Stand-in for GeoMedia's Intergraph.GeoMedia.GeoMedia interop types (the host application). GeoMedia is the
+' host and can't be had here: this is a plain state holder that lets the library run. It creates services by
+' ProgID as CreateObject does, and keeps the active window, document and preferences a caller sets.
+Imports System.Windows.Forms
+
+Namespace Intergraph.GeoMedia.GeoMedia
+
+    Public Class Application
+        Private m_mainForm As Form
+
+        ''' <summary>The window the host shows: set by the caller, Nothing until then.</summary>
+        Public Property ActiveWindow As Object
+        Public Property Document As Object = New Document()
+        Public ReadOnly Property PreferenceSet As Object = New GMService.PreferenceSet()
+
+        ''' <summary>Makes the class whose ProgId attribute fits, as CreateObject does.</summary>
+        Public Function CreateService(ByVal progId As String) As Object
+            Return CreateObject(progId)
+        End Function
+
+        ''' <summary>The handle of a real, hidden main window, made on first use.</summary>
+        Public Function AppMainhWnd() As Integer
+            If m_mainForm Is Nothing Then m_mainForm = New Form()
+            Return m_mainForm.Handle.ToInt32()
+        End Function
+    End Class
+
+    Public Class Document
+    End Class
+
+    Public Class MapWindow
+        Public ReadOnly Property Type As String = "MapWindow"
+        Public Property MapView As Object = New MapviewLib.GMMapView()
+    End Class
+
+End Namespace

@@ -1,0 +1,27 @@
+' Stand-in for GeoMedia's Intergraph.GeoMedia.PClient interop types: services and recordsets that hold their
+' data in memory.
+Imports System.Runtime.InteropServices
+
+Namespace Intergraph.GeoMedia.PClient
+
+    Public Interface GRecordset
+    End Interface
+
+    <ProgId("GeoMedia.GeometryEditService")>
+    Public Class GeometryEditService
+        Private ReadOnly m_geometries As New List(Of Object)
+
+        Public Function GeometryCount() As Integer
+            Return m_geometries.Count
+        End Function
+
+        Public Function GetGeometry(ByVal index As Integer) As Object
+            Return m_geometries(index - 1)
+        End Function
+
+        Public Sub AppendGeometry(ByVal geometry As Object, Optional ByVal style As Object = Nothing)
+            m_geometries.Add(geometry)
+        End Sub
+    End Class
+
+End Namespace
