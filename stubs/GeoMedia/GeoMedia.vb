@@ -1,6 +1,7 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.GeoMedia interop types (the host application). GeoMedia is the
 ' host and can't be had here: this is a plain state holder that lets the library run. It creates services by
-' ProgID as CreateObject does, and keeps the active window, document and preferences a caller sets.
+' ProgID as CreateObject does, and keeps the active window, document (with its coordinate systems) and
+' preferences a caller sets.
 Imports System.Windows.Forms
 
 Namespace Intergraph.GeoMedia.GeoMedia
@@ -26,6 +27,7 @@ Namespace Intergraph.GeoMedia.GeoMedia
     End Class
 
     Public Class Document
+        Public ReadOnly Property CoordSystemsMgr As PCSS.CoordSystemsMgr = New PCSS.CoordSystemsMgrClass()
     End Class
 
     Public Class MapWindow
