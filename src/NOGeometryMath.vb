@@ -678,11 +678,11 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                     NOISSegmentIntersectArc(objStart, objEnd, objTheArc, objIntersect, objIntersect2, intersectType)
                     If intersectType = 1 Then
                         objIntersectionPoints.Add(objIntersect)
-                        geomath_IntersectSegmentAndPolyline = 1
+                        geomath_IntersectSegmentAndPolyline += 1
                     ElseIf intersectType = 2 Then
                         objIntersectionPoints.Add(objIntersect)
                         objIntersectionPoints.Add(objIntersect2)
-                        geomath_IntersectSegmentAndPolyline = 2
+                        geomath_IntersectSegmentAndPolyline += 2
                     End If
 
 
@@ -1519,8 +1519,8 @@ geomath_atan2_err:
     '       geomath_ProjectPointOnPolygon = -4 -> objPoly isn't a polygon geometry
     Public Function geomath_ProjectTwoPointsOnPolygon(ByVal objPoly As Object, _
                                                ByVal objPoint As Intergraph.GeoMedia.PBasic.point, _
-                                               ByVal objProjPoint1 As Intergraph.GeoMedia.PBasic.point, _
-                                               ByVal objProjPoint2 As Intergraph.GeoMedia.PBasic.point) As Integer
+                                               ByRef objProjPoint1 As Intergraph.GeoMedia.PBasic.point, _
+                                               ByRef objProjPoint2 As Intergraph.GeoMedia.PBasic.point) As Integer
         ' Projects objPoint onto every edge and keeps the nearest projection in objProjPoint1 and
         ' the runner-up in objProjPoint2. The result becomes 0 only once a second candidate
         ' exists, so a polygon with a single edge leaves -3.

@@ -855,7 +855,7 @@ PROC_EXIT:
             If TypeOf Geometry Is ArcGeometry Then
                 Return 3
             End If
-            If TypeOf Geometry Is ArcGeometry Then
+            If TypeOf Geometry Is LineGeometry Then
                 Return 1
             End If
 
