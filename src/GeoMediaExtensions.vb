@@ -1202,11 +1202,9 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Dim gf As GField = Nothing
         Dim fs As GFields = Nothing
         Dim geometryCooked As Object = Nothing
-        ' The storage service is created here from its CLSID through Activator.CreateInstance
-        ' instead of by name.
-        Dim clsid As Guid = New Guid("7CB5DE80-C629-11CF-ABF4-08003601B769")
-        Dim orggeomstorageService As Type = System.Type.GetTypeFromCLSID(clsid)
-        Dim gss As GeometryStorageService = Activator.CreateInstance(orggeomstorageService)
+        ' The storage service is created here stand-alone by its ProgID through CreateObject,
+        ' not through the host.
+        Dim gss As GeometryStorageService = CreateObject("GeoMedia.GeometryStorageService")
 
         Try
             If geometryfieldname = "" Then

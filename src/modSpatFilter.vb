@@ -64,7 +64,7 @@ Module modSpatFilter
     ''' Returns Nothing if the name is missing or any step fails.
     ''' </summary>
     Public Function TransFormGeomToServer(CoordSystemsMgr As CoordSystemsMgr, _
-        objRS As GRecordset, strGeomName As String, objGeomIn) As Object
+        objRS As GRecordset, strGeomName As String, objGeomIn As Object) As Object
         Dim objGeomField As GField = Nothing
         Dim objGFields As GFields = Nothing
         Try
@@ -84,7 +84,7 @@ Module modSpatFilter
     ''' </summary>
     Public Function TransFormGeomToServer2(CoordSystemsMgr As CoordSystemsMgr, _
             objGeomField As GField, _
-            objGeomIn) As Object
+            objGeomIn As Object) As Object
         Dim Direction As TransformDirectionConstants
         Direction = TransFormDirectionConstants.gmtdToServer
         TransFormGeomToServer2 = TransFormGeom(CoordSystemsMgr, _
@@ -94,7 +94,7 @@ Module modSpatFilter
     'Trnsformerer geom Ut eller inn..
     Public Function TransFormGeom(ByVal CoordSystemsMgr As CoordSystemsMgr, _
         ByVal objGeomField As GField, _
-        ByVal objGeomIn,
+        ByVal objGeomIn As Object,
         Optional Direction As TransformDirectionConstants = TransFormDirectionConstants.gmtdToServer) As Object
 
         Dim objCSMtoGFieldPath As AltCoordSystemPath
@@ -139,7 +139,7 @@ Module modSpatFilter
     'Gaph object to blob - måndatory only for first one
     Public Function SpatialFilterToBlob(CoordSystemsMgr As CoordSystemsMgr, _
         objGeomField As GField, _
-        objGeomIn, ByRef vSFblob As Object) As Boolean
+        objGeomIn As Object, ByRef vSFblob As Object) As Boolean
         Dim objGeomOut = Nothing
         Dim objGeomInOut = Nothing
         Dim objStorageService As GeometryStorageService = Nothing

@@ -204,10 +204,9 @@ ErrorHandler:
         Dim ObjGMSvc As Object
 
         ' create & use a SMartLocateService to locate
-        Dim iidGMSmartLoc As System.Guid = New System.Guid("228F0583-9EC6-11CF-9E47-08003601E012")
-        ' The locate service is created directly from its class ID, not through NOCreateComObject,
-        ' so the host does not create it.
-        ObjGMSvc = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(iidGMSmartLoc)), Intergraph.GeoMedia.PBasic.SmartLocateService)
+        ' The locate service is created stand-alone by its ProgID through CreateObject, not through
+        ' NOCreateComObject, so the host does not create it.
+        ObjGMSvc = CType(CreateObject("GeoMedia.SmartLocateService"), Intergraph.GeoMedia.PBasic.SmartLocateService)
         ' Objects within 6 screen pixels of the locate geometry count as hits.
         ObjGMSvc.PixelTolerance = 6
         ' With the cap at 1, a Count of exactly 1 means something was found. objLoc must be

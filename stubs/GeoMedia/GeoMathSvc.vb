@@ -1,8 +1,11 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.GeoMathSvc interop types: the math service computes real
-' results from the stand-in's geometries (ranges, projection onto a segment, point equality, stroking arcs).
-' It does not stroke any kind but arcs.
+' results from the stand-in's geometries (ranges, projection onto a segment, point equality, stroking arcs,
+' point in polygon through NetTopologySuite, components of collections, and arcs: chord, midpoint, and the arc
+' through three points, with the rules of AdvGeoMathSvc.vb). It does not stroke any kind but arcs.
 Imports System.Runtime.InteropServices
 Imports Intergraph.GeoMedia.PBasic
+Imports NetTopologySuite.Algorithm
+Imports NetTopologySuite.Geometries
 
 Namespace Intergraph.GeoMedia.GeoMathSvc
 
@@ -63,6 +66,56 @@ Namespace Intergraph.GeoMedia.GeoMathSvc
                 polyline.Points.Add(p)
             Next
             stroked = polyline
+        End Sub
+
+        ''' <summary>1 inside the ring of points (closed or not), 0 on it, -1 outside; in X and Y.</summary>
+        Public Function PointInPolygon(ByVal p As point, ByVal ring As Points) As Integer
+            Dim xy = ring.Cast(Of point)().Select(Function(v) New Coordinate(v.X, v.Y)).ToList()
+            If Not xy(0).Equals2D(xy(xy.Count - 1)) Then xy.Add(xy(0))
+            Select Case PointLocation.LocateInRing(New Coordinate(p.X, p.Y), xy.ToArray())
+                Case Location.Interior : Return 1
+                Case Location.Boundary : Return 0
+            End Select
+            Return -1
+        End Function
+
+        ''' <summary>The number of members of a collection or composite geometry.</summary>
+        Public Function GetComponentCount(ByVal geometry As Object) As Integer
+            Return geometry.Count
+        End Function
+
+        ''' <summary>A collection's or composite's member, 1-based.</summary>
+        Public Function GetComponent(ByVal geometry As Object, ByVal index As Integer) As Object
+            Return geometry.Item(index)
+        End Function
+
+        Public Sub GetArcChordInfo(ByVal start As point, ByVal [end] As point, ByVal normal As Vector, ByVal greaterThanPi As Boolean,
+                                   ByRef halfChord As Double, ByVal centre As point, ByVal direction As Vector)
+            Call New AdvGeoMathSvc.AdvGeoMathService().GetArcChordInfo(start, [end], normal, greaterThanPi, halfChord, centre, direction)
+        End Sub
+
+        Public Function GetArcMidPoint(ByVal radius As Double, ByVal greaterThanPi As Boolean, ByVal halfChord As Double,
+                                       ByVal centre As point, ByVal direction As Vector, ByVal plane As Object) As point
+            Return New AdvGeoMathSvc.AdvGeoMathService().GetArcMidPoint(radius, greaterThanPi, halfChord, centre, direction, plane)
+        End Function
+
+        ''' <summary>
+        ''' The circle through start, a point on the arc, and end: radius gets its (positive) radius, greaterThanPi
+        ''' whether the arc is more than a half circle, and normal K = 1 when the arc runs counter-clockwise, -1
+        ''' when clockwise. Three points on a line raise an error.
+        ''' </summary>
+        Public Sub ComputeArcBy3Points(ByVal start As point, ByVal onArc As point, ByVal [end] As point, ByVal normal As Vector,
+                                       ByRef radius As Double, ByRef greaterThanPi As Boolean)
+            Dim bx = onArc.X - start.X, by = onArc.Y - start.Y, cx = [end].X - start.X, cy = [end].Y - start.Y
+            Dim d = 2 * (bx * cy - by * cx)
+            If Math.Abs(d) <= PositionalTolerance Then Throw New ArgumentException("The three points are on a line")
+            Dim ux = (cy * (bx * bx + by * by) - by * (cx * cx + cy * cy)) / d
+            Dim uy = (bx * (cx * cx + cy * cy) - cx * (bx * bx + by * by)) / d
+            radius = Math.Sqrt(ux * ux + uy * uy)
+            ' The arc point lies right of the chord for a counter-clockwise arc; the centre lies on its side for a long one.
+            Dim side = cx * by - cy * bx
+            normal.I = 0 : normal.J = 0 : normal.K = If(side < 0, 1, -1)
+            greaterThanPi = Math.Sign(cx * uy - cy * ux) = Math.Sign(side)
         End Sub
     End Class
 

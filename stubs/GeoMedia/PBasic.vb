@@ -4,7 +4,8 @@
 ' A PolygonGeometry keeps its vertices as given: a closed ring repeats its first vertex. An ArcGeometry is the
 ' part of the circle round Origin from Start to End that is longer than a half circle exactly when GreaterThanPi
 ' is set; it has no sense of its own (a half circle runs counter-clockwise from Start).
-' It does not: hold text, rectangles, boundaries or composite polygons (those kinds carry no data yet).
+' Every kind that holds data names itself in Type. A BoundaryGeometry is an Exterior area with Holes.
+' It does not: hold text, rectangles or composite polygons (those kinds carry no data yet), or locate.
 Imports System.IO
 Imports System.Runtime.InteropServices
 
@@ -49,6 +50,7 @@ Namespace Intergraph.GeoMedia.PBasic
         End Function
     End Class
 
+    <ProgId("GeoMedia.Vector")>
     Public Class Vector
         Public Property I As Double
         Public Property J As Double
@@ -57,10 +59,12 @@ Namespace Intergraph.GeoMedia.PBasic
 
     <ProgId("GeoMedia.PointGeometry")>
     Public Class PointGeometry
+        Public ReadOnly Property Type As String = "PointGeometry"
         Public ReadOnly Property Origin As New point()
     End Class
 
     Public Class OrientedPointGeometry
+        Public ReadOnly Property Type As String = "OrientedPointGeometry"
         Public ReadOnly Property Origin As New point()
     End Class
 
@@ -69,16 +73,20 @@ Namespace Intergraph.GeoMedia.PBasic
 
     <ProgId("GeoMedia.LineGeometry")>
     Public Class LineGeometry
+        Public ReadOnly Property Type As String = "LineGeometry"
         Public ReadOnly Property Start As New point()
         Public ReadOnly Property [End] As New point()
     End Class
 
     <ProgId("GeoMedia.PolylineGeometry")>
     Public Class PolylineGeometry
+        Public ReadOnly Property Type As String = "PolylineGeometry"
         Public ReadOnly Property Points As New Points()
     End Class
 
+    <ProgId("GeoMedia.PolygonGeometry")>
     Public Class PolygonGeometry
+        Public ReadOnly Property Type As String = "PolygonGeometry"
         Public ReadOnly Property Points As New Points()
     End Class
 
@@ -95,6 +103,8 @@ Namespace Intergraph.GeoMedia.PBasic
     Public Class CompositePolylineGeometry
         Implements IEnumerable
         Private ReadOnly m_items As New List(Of Object)
+
+        Public ReadOnly Property Type As String = "CompositePolylineGeometry"
 
         Public ReadOnly Property Count As Integer
             Get
@@ -121,6 +131,9 @@ Namespace Intergraph.GeoMedia.PBasic
     End Class
 
     Public Class BoundaryGeometry
+        Public ReadOnly Property Type As String = "BoundaryGeometry"
+        Public Property Exterior As Object
+        Public ReadOnly Property Holes As New GeometryCollection()
     End Class
 
     Public Class RectangleGeometry
@@ -130,6 +143,8 @@ Namespace Intergraph.GeoMedia.PBasic
     Public Class GeometryCollection
         Implements IEnumerable
         Private ReadOnly m_items As New List(Of Object)
+
+        Public ReadOnly Property Type As String = "GeometryCollection"
 
         Public ReadOnly Property Count As Integer
             Get
@@ -150,6 +165,10 @@ Namespace Intergraph.GeoMedia.PBasic
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_items.GetEnumerator()
         End Function
+    End Class
+
+    <ProgId("GeoMedia.SmartLocateService")>
+    Public Class SmartLocateService
     End Class
 
     ''' <summary>The vertices of a geometry and the arc rules, for the services that compute from them.</summary>
@@ -181,9 +200,41 @@ Namespace Intergraph.GeoMedia.PBasic
                         Yield p
                     Next
                 Next
+            ElseIf TypeOf geometry Is BoundaryGeometry Then
+                For Each p In Vertices(DirectCast(geometry, BoundaryGeometry).Exterior)
+                    Yield p
+                Next
             Else
                 Throw New ArgumentException("The stand-in has no vertices for " & TypeName(geometry))
             End If
+        End Function
+
+        ''' <summary>The point objects a geometry holds (an arc's Origin, Start and End), to move them in place.</summary>
+        Friend Iterator Function StoredPoints(ByVal geometry As Object) As IEnumerable(Of point)
+            Select Case TypeName(geometry)
+                Case "PointGeometry", "OrientedPointGeometry"
+                    Yield geometry.Origin
+                Case "LineGeometry"
+                    Yield geometry.Start
+                    Yield geometry.End
+                Case "ArcGeometry"
+                    Yield geometry.Origin
+                    Yield geometry.Start
+                    Yield geometry.End
+                Case "PolylineGeometry", "PolygonGeometry"
+                    For Each p As point In geometry.Points
+                        Yield p
+                    Next
+                Case "BoundaryGeometry", "CompositePolylineGeometry", "GeometryCollection"
+                    Dim parts As IEnumerable = If(TypeOf geometry Is BoundaryGeometry, {geometry.Exterior, geometry.Holes}, geometry)
+                    For Each part In parts
+                        For Each p In StoredPoints(part)
+                            Yield p
+                        Next
+                    Next
+                Case Else
+                    Throw New ArgumentException("The stand-in cannot move " & TypeName(geometry))
+            End Select
         End Function
 
         ''' <summary>The start angle and the signed sweep (counter-clockwise positive) of an arc, in radians.</summary>
@@ -260,7 +311,10 @@ Namespace Intergraph.GeoMedia.PBasic
                     For Each item In DirectCast(g, IEnumerable)
                         Write(w, item)
                     Next
-                Case "TextPointGeometry", "CompositePolygonGeometry", "BoundaryGeometry", "RectangleGeometry"
+                Case "BoundaryGeometry"
+                    Write(w, g.Exterior)
+                    Write(w, g.Holes)
+                Case "TextPointGeometry", "CompositePolygonGeometry", "RectangleGeometry"
                 Case Else
                     Throw New ArgumentException("The stand-in cannot store " & TypeName(g))
             End Select
@@ -291,6 +345,11 @@ Namespace Intergraph.GeoMedia.PBasic
                 Case "CompositePolylineGeometry", "GeometryCollection"
                     For i = 1 To r.ReadInt32()
                         g.Add(Read(r))
+                    Next
+                Case "BoundaryGeometry"
+                    g.Exterior = Read(r)
+                    For Each hole In DirectCast(Read(r), IEnumerable)
+                        g.Holes.Add(hole)
                     Next
             End Select
             Return g

@@ -2,8 +2,11 @@
 ' geometry fed to it into one, handed on to NetTopologySuite, in X and Y only. Lines are then joined end to end
 ' where they meet; what stays apart comes back as a GeometryCollection. It does not keep holes, input groups
 ' apart, or use the number of breaks; the TopoSystem is only named.
+' Nts turns the stand-in's geometries into NetTopologySuite's for the other services (arcs by their stroked
+' points, a boundary as a polygon with holes), and finds centre points.
 Imports System.Runtime.InteropServices
 Imports NetTopologySuite.Geometries
+Imports NetTopologySuite.LinearReferencing
 Imports NetTopologySuite.Operation.Linemerge
 Imports NetTopologySuite.Operation.OverlayNG
 Imports PB = Intergraph.GeoMedia.PBasic
@@ -31,7 +34,7 @@ Namespace Intergraph.GeoMedia.Topology
         End Sub
 
         Public Sub AddGeometryBlob(ByVal blob As Object)
-            m_inputs.Add(ToNts(PB.GeometryStorage.FromBlob(DirectCast(blob, Byte()))))
+            m_inputs.Add(Nts.ToNts(PB.GeometryStorage.FromBlob(DirectCast(blob, Byte()))))
         End Sub
 
         ''' <summary>The union of every input, on a grid of the tolerance, as a blob; Nothing when it is empty.</summary>
@@ -52,17 +55,6 @@ Namespace Intergraph.GeoMedia.Topology
             m_inputs.Clear()
             m_groups = 0
         End Sub
-
-        Private Shared Function ToNts(ByVal g As Object) As Geometry
-            If TypeOf g Is PB.GeometryCollection OrElse TypeOf g Is PB.CompositePolylineGeometry Then
-                Return Factory.BuildGeometry(DirectCast(g, IEnumerable).Cast(Of Object)().Select(AddressOf ToNts).ToList())
-            End If
-            Dim xy = PB.Vertices(g).Select(Function(p) New Coordinate(p.X, p.Y)).ToList()
-            If TypeOf g Is PB.PointGeometry OrElse TypeOf g Is PB.OrientedPointGeometry Then Return Factory.CreatePoint(xy(0))
-            If Not TypeOf g Is PB.PolygonGeometry Then Return Factory.CreateLineString(xy.ToArray())
-            If Not xy(0).Equals2D(xy(xy.Count - 1)) Then xy.Add(xy(0))
-            Return Factory.CreatePolygon(xy.ToArray())
-        End Function
 
         Private Shared Function FromNts(ByVal g As Geometry) As Object
             If g.IsEmpty Then Return Nothing
@@ -98,5 +90,39 @@ Namespace Intergraph.GeoMedia.Topology
 
     Public Class TopoSystem
     End Class
+
+    Friend Module Nts
+        Private ReadOnly Factory As New GeometryFactory()
+
+        Friend Function ToNts(ByVal g As Object) As Geometry
+            If TypeOf g Is PB.GeometryCollection OrElse TypeOf g Is PB.CompositePolylineGeometry Then
+                Return Factory.BuildGeometry(DirectCast(g, IEnumerable).Cast(Of Object)().Select(AddressOf ToNts).ToList())
+            End If
+            If TypeOf g Is PB.BoundaryGeometry Then
+                Dim b = DirectCast(g, PB.BoundaryGeometry)
+                Return Factory.CreatePolygon(Ring(b.Exterior), b.Holes.Cast(Of Object)().Select(AddressOf Ring).ToArray())
+            End If
+            Dim xy = PB.Vertices(g).Select(Function(p) New Coordinate(p.X, p.Y)).ToList()
+            If TypeOf g Is PB.PointGeometry OrElse TypeOf g Is PB.OrientedPointGeometry Then Return Factory.CreatePoint(xy(0))
+            If TypeOf g Is PB.PolygonGeometry Then Return Factory.CreatePolygon(Ring(g))
+            Return Factory.CreateLineString(xy.ToArray())
+        End Function
+
+        ''' <summary>The closed ring of an area's vertices.</summary>
+        Private Function Ring(ByVal area As Object) As LinearRing
+            Dim xy = PB.Vertices(area).Select(Function(p) New Coordinate(p.X, p.Y)).ToList()
+            If Not xy(0).Equals2D(xy(xy.Count - 1)) Then xy.Add(xy(0))
+            Return Factory.CreateLinearRing(xy.ToArray())
+        End Function
+
+        ''' <summary>A new PointGeometry: an area's interior point, the point half way along a line, or the point.</summary>
+        Friend Function CenterPoint(ByVal g As Object) As PB.PointGeometry
+            Dim n = ToNts(g)
+            Dim c = If(n.Dimension = Dimension.Curve, New LengthIndexedLine(n).ExtractPoint(n.Length / 2), n.InteriorPoint.Coordinate)
+            Dim result As New PB.PointGeometry()
+            result.Origin.X = c.X : result.Origin.Y = c.Y
+            Return result
+        End Function
+    End Module
 
 End Namespace
