@@ -1371,8 +1371,8 @@ errHandlerOut:
                                         strFeatureName, _
                                         "", _
                                         objRS, _
-                                        bSpatialFilterConn, _
-                                        bTransform)
+                                        bTransform, _
+                                        bSpatialFilterConn)
                         NOReleaseComObject(objMapView)
                         objMapView = Nothing
                         NOReleaseComObject(objValue)
