@@ -640,7 +640,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
     ''' <returns></returns>
     ''' <remarks></remarks>
     <Runtime.CompilerServices.Extension()> _
-    Public Function GetBoolean(ByVal rs As GRecordset, ByVal fieldordinal As Boolean, Optional ByVal defaultvalue As Boolean = False) As Boolean
+    Public Function GetBoolean(ByVal rs As GRecordset, ByVal fieldordinal As Integer, Optional ByVal defaultvalue As Boolean = False) As Boolean
         Dim returnvalue As Boolean = defaultvalue
         Dim gf As GField = Nothing
         Dim fs As GFields = Nothing
@@ -988,13 +988,15 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Dim gf As GField = Nothing
         Dim fs As GFields = Nothing
 
-        ' A failed write leaves the field unchanged and is reported in a message box.
+        ' A failed write leaves the field unchanged and is reported in a message box when ShowError is set.
         Try
             fs = rs.GFields
             gf = fs(fieldname)
             gf.Value = value
         Catch ex As Exception
-            MsgBox(ex.Message + " " + fs(0).SourceTable + vbLf + vbLf + ex.StackTrace, MsgBoxStyle.OkOnly, "GeomediaExtensions.SetValue ( PClient.GRecordset Double)")
+            If ShowError Then
+                MsgBox(ex.Message + " " + fs(0).SourceTable + vbLf + vbLf + ex.StackTrace, MsgBoxStyle.OkOnly, "GeomediaExtensions.SetValue ( PClient.GRecordset Double)")
+            End If
         Finally
             NOReleaseComObject(gf)
             NOReleaseComObject(fs)
@@ -1049,7 +1051,9 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
 
             gf.Value = value
         Catch ex As Exception
-            MsgBox(ex.Message + " " + fs(0).SourceTable + vbLf + vbLf + ex.StackTrace, MsgBoxStyle.OkOnly, "GeomediaExtensions.SetValue ( PClient.GRecordset Integer)")
+            If ShowError Then
+                MsgBox(ex.Message + " " + fs(0).SourceTable + vbLf + vbLf + ex.StackTrace, MsgBoxStyle.OkOnly, "GeomediaExtensions.SetValue ( PClient.GRecordset Integer)")
+            End If
         Finally
             NOReleaseComObject(gf)
             NOReleaseComObject(fs)

@@ -49,7 +49,7 @@ L1:
 
     End Function
 
-    Public Function GetGeometryName(ByVal objRS As GRecordset, Optional ByVal iSubType As Integer = -1) As String
+    Public Function GetGeometryName(ByVal objRS As GRecordset, Optional ByRef iSubType As Integer = -1) As String
         On Error GoTo L1
         Dim strFieldname As String
         Dim objGfld As GField
@@ -94,12 +94,12 @@ L1:
     ''' geometries are first transformed to that view's coordinate system.
     ''' </summary>
     Public Sub GetRange(ByVal objRS As GRecordset, _
-                        ByVal X1 As Double, _
-                        ByVal Y1 As Double, _
-                        ByVal Z1 As Double, _
-                        ByVal X2 As Double, _
-                        ByVal Y2 As Double, _
-                        ByVal Z2 As Double, _
+                        ByRef X1 As Double, _
+                        ByRef Y1 As Double, _
+                        ByRef Z1 As Double, _
+                        ByRef X2 As Double, _
+                        ByRef Y2 As Double, _
+                        ByRef Z2 As Double, _
                         Optional ByVal objMapView As GMMapView = Nothing)
 
         On Error GoTo L1

@@ -1056,6 +1056,7 @@ errHandlerOut:
             i = 4
 
             ' The output recordset is read before the pipe reference is released below.
+            objCustPipe.OutputUpdatable = True
             orsNew = objCustPipe.OutputRecordset
             If Not oFSource Is Nothing Then
                 oFSource = Nothing

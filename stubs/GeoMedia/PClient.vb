@@ -55,12 +55,17 @@ Namespace Intergraph.GeoMedia.PClient
     End Enum
 
     Public Interface GRecordset
-        Inherits GDO.GRecordset
-        Shadows ReadOnly Property GFields As GFields
+        ReadOnly Property GFields As GFields
+        ReadOnly Property EOF As Boolean
+        ReadOnly Property BOF As Boolean
         ReadOnly Property RecordCount As Integer
         ''' <summary>0 when no edit is pending, 1 after Edit, 2 after AddNew.</summary>
         ReadOnly Property EditMode As Integer
+        Sub MoveFirst()
+        Sub MoveNext()
         Sub MoveLast()
+        ''' <summary>Throws for an extension the recordset does not have.</summary>
+        Function GetExtension(ByVal name As String) As Object
         Sub AddNew()
         Sub Edit()
         Sub Update()
@@ -68,13 +73,19 @@ Namespace Intergraph.GeoMedia.PClient
     End Interface
 
     Public Interface GFields
-        Inherits GDO.GFields
-        Default Shadows ReadOnly Property Item(ByVal index As Object) As GField
+        Inherits IEnumerable
+        ReadOnly Property Count As Integer
+        Default ReadOnly Property Item(ByVal index As Object) As GField
         Sub Append(ByVal field As GField)
     End Interface
 
     Public Interface GField
-        Inherits GDO.GField
+        Property Name As String
+        Property Type As Short
+        Property SubType As Integer
+        Property CoordSystemGUID As Object
+        Property Value As Object
+        ReadOnly Property SourceTable As String
         Property Size As Integer
         Property DefaultValue As Object
         Property AllowZeroLength As Boolean
@@ -115,22 +126,22 @@ Namespace Intergraph.GeoMedia.PClient
 
     ''' <summary>A field's definition; in a recordset, also its value in the current row.</summary>
     Public Class GFieldClass
-        Implements GField
+        Implements GField, GDO.GField
         Friend Owner As GRecordsetClass
         Friend Ordinal As Integer
         Private m_properties As New ExtendedPropertySetClass()
 
-        Public Property Name As String Implements GDO.GField.Name
-        Public Property Type As Short Implements GDO.GField.Type
-        Public Property SubType As Integer Implements GDO.GField.SubType
+        Public Property Name As String Implements GDO.GField.Name, GField.Name
+        Public Property Type As Short Implements GDO.GField.Type, GField.Type
+        Public Property SubType As Integer Implements GDO.GField.SubType, GField.SubType
         ''' <summary>The GUID of the field's coordinate system (see PCSS.CoordSystem); DBNull for none.</summary>
-        Public Property CoordSystemGUID As Object = DBNull.Value Implements GDO.GField.CoordSystemGUID
+        Public Property CoordSystemGUID As Object = DBNull.Value Implements GDO.GField.CoordSystemGUID, GField.CoordSystemGUID
         Public Property Size As Integer Implements GField.Size
         Public Property DefaultValue As Object = DBNull.Value Implements GField.DefaultValue
         Public Property AllowZeroLength As Boolean Implements GField.AllowZeroLength
-        Public Property SourceTable As String = "" Implements GDO.GField.SourceTable
+        Public Property SourceTable As String = "" Implements GDO.GField.SourceTable, GField.SourceTable
 
-        Public Property Value As Object Implements GDO.GField.Value
+        Public Property Value As Object Implements GDO.GField.Value, GField.Value
             Get
                 If Owner Is Nothing Then Throw New InvalidOperationException("The field is in no recordset")
                 Return Owner.ReadValue(Ordinal)
@@ -170,7 +181,7 @@ Namespace Intergraph.GeoMedia.PClient
     End Class
 
     Public Class GFieldsClass
-        Implements GFields
+        Implements GFields, GDO.GFields
         Friend ReadOnly List As List(Of GFieldClass)
 
         Public Sub New()
@@ -181,7 +192,7 @@ Namespace Intergraph.GeoMedia.PClient
             Me.List = list
         End Sub
 
-        Public ReadOnly Property Count As Integer Implements GDO.GFields.Count
+        Public ReadOnly Property Count As Integer Implements GDO.GFields.Count, GFields.Count
             Get
                 Return List.Count
             End Get
@@ -222,7 +233,7 @@ Namespace Intergraph.GeoMedia.PClient
     ''' the fields and rows anew each time the recordset is opened; without it the rows stay as added.
     ''' </summary>
     Public Class GRecordsetClass
-        Implements GRecordset
+        Implements GRecordset, GDO.GRecordset
         Friend ReadOnly Fields As New List(Of GFieldClass)
         Friend ReadOnly Rows As New List(Of Object())
         Friend ReadOnly Extensions As New Dictionary(Of String, Object)
@@ -291,14 +302,14 @@ Namespace Intergraph.GeoMedia.PClient
             End Get
         End Property
 
-        Public ReadOnly Property EOF As Boolean Implements GDO.GRecordset.EOF
+        Public ReadOnly Property EOF As Boolean Implements GDO.GRecordset.EOF, GRecordset.EOF
             Get
                 CheckOpen()
                 Return m_position >= Rows.Count
             End Get
         End Property
 
-        Public ReadOnly Property BOF As Boolean Implements GDO.GRecordset.BOF
+        Public ReadOnly Property BOF As Boolean Implements GDO.GRecordset.BOF, GRecordset.BOF
             Get
                 CheckOpen()
                 Return Rows.Count = 0
@@ -322,7 +333,7 @@ Namespace Intergraph.GeoMedia.PClient
         ''' "ExtendedPropertySet", "Notification", "Name" (a query on the recordset) and, on a pipe's output, the
         ''' pipe under its class name. Throws for any other.
         ''' </summary>
-        Public Function GetExtension(ByVal name As String) As Object Implements GDO.GRecordset.GetExtension
+        Public Function GetExtension(ByVal name As String) As Object Implements GDO.GRecordset.GetExtension, GRecordset.GetExtension
             If name = "Name" Then
                 If m_query Is Nothing Then m_query = New PDBPipe.Query(Me)
                 Return m_query
@@ -331,7 +342,7 @@ Namespace Intergraph.GeoMedia.PClient
             Return Extensions(name)
         End Function
 
-        Public Sub MoveFirst() Implements GDO.GRecordset.MoveFirst
+        Public Sub MoveFirst() Implements GDO.GRecordset.MoveFirst, GRecordset.MoveFirst
             CheckOpen()
             m_editMode = 0
             m_position = 0
@@ -343,7 +354,7 @@ Namespace Intergraph.GeoMedia.PClient
             m_position = Math.Max(0, Rows.Count - 1)
         End Sub
 
-        Public Sub MoveNext() Implements GDO.GRecordset.MoveNext
+        Public Sub MoveNext() Implements GDO.GRecordset.MoveNext, GRecordset.MoveNext
             CheckOpen()
             m_editMode = 0
             If m_position < Rows.Count Then m_position += 1

@@ -13,15 +13,11 @@ Public MustInherit Class DataTest
     Protected ReadOnly View As New MapviewLib.GMMapView()
 
     Protected Sub New()
-        Dim table As New GDO.GTableDef With {.Name = "Roads"}
-        For Each f In {({"ID", 4}), ({"NAME", 10}), ({"LEN", 7}), ({"LIT", 1}), ({"OPENED", 8})}
-            table.GFields.Append(New GFieldClass With {.Name = CStr(f(0)), .Type = CShort(f(1))})
-        Next
+        Dim table = AddTable("Roads", {"ID", 4}, {"NAME", 10}, {"LEN", 7}, {"LIT", 1}, {"OPENED", 8})
         table.GFields.Append(New GFieldClass With {.Name = "GEOM", .Type = 32, .SubType = 3, .CoordSystemGUID = Server.GUID})
         Properties(table.GFields("ID")).SetValue("Key", True)
         Properties(table.GFields("NAME")).SetValue("Key", False)
         Properties(table.GFields("NAME")).SetValue("Displayable", True)
-        Conn.Database.GTableDefs.Append(table)
         AddRows("Roads", {1, "E6", 2.5, True, #5/17/2001#, Spot(1, 1)}, {2, "E18", 10.0, False, DBNull.Value, Spot(5, 5)},
                 {3, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, Spot(9, 1)})
         For Each manager In {View.CoordSystemsMgr, App.Document.CoordSystemsMgr}
@@ -31,6 +27,16 @@ Public MustInherit Class DataTest
         App.Document.Windows.Add(window)
         App.ActiveWindow = window
     End Sub
+
+    ''' <summary>A new table of fields given as name and type.</summary>
+    Protected Function AddTable(name As String, ParamArray fields As Object()()) As GDO.GTableDef
+        Dim table As New GDO.GTableDef With {.Name = name}
+        For Each f In fields
+            table.GFields.Append(New GFieldClass With {.Name = CStr(f(0)), .Type = CShort(f(1))})
+        Next
+        Conn.Database.GTableDefs.Append(table)
+        Return table
+    End Function
 
     ''' <summary>Appends rows through a recordset on the table; geometries are stored as blobs.</summary>
     Protected Sub AddRows(table As String, ParamArray rows As Object()())
@@ -52,8 +58,9 @@ Public MustInherit Class DataTest
         Return pipe.OutputRecordset
     End Function
 
-    Protected Shared Function Properties(field As GField) As ExtendedPropertySet
-        Return CType(field.GetExtension("ExtendedPropertySet"), ExtendedPropertySet)
+    ''' <summary>A field's or a recordset's property set.</summary>
+    Protected Shared Function Properties(item As Object) As ExtendedPropertySet
+        Return CType(item.GetExtension("ExtendedPropertySet"), ExtendedPropertySet)
     End Function
 
     Protected Shared Function Blob(geometry As Object) As Object
@@ -66,6 +73,10 @@ Public MustInherit Class DataTest
         Dim g As New PBasic.PointGeometry()
         g.Origin.X = x : g.Origin.Y = y
         Return g
+    End Function
+
+    Protected Shared Function Names(rs As GRecordset) As String()
+        Return rs.GFields.Cast(Of GField)().Select(Function(f) f.Name).ToArray()
     End Function
 
     ''' <summary>Each row's ID and its point's X and Y, from the first row on.</summary>

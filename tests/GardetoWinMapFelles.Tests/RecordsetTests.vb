@@ -32,9 +32,7 @@ Public Class RecordsetTests
 
     <Fact>
     Public Sub TableWithoutGeometryIsOnlyAttributeFilteredAndAnUnknownTableIsReported()
-        Dim owners As New GDO.GTableDef With {.Name = "Owners"}
-        owners.GFields.Append(New GFieldClass With {.Name = "ID", .Type = 4})
-        Conn.Database.GTableDefs.Append(owners)
+        AddTable("Owners", {"ID", 4})
         AddRows("Owners", {7}, {8})
         Dim rs As GRecordset = Nothing
         modRecordset.CreateRecordset(View, Conn, "Owners", "ID > 7", rs, objGeomSF:=Spot(0, 0))
