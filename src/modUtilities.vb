@@ -131,6 +131,25 @@ ErrorHandler:
 
         Dim theCSM As Object = Nothing
 
+        ' The geometry passes through the manager's coordinate system, the document's when none is given.
+        theCSM = objCoordSysMgr
+        If theCSM Is Nothing Then theCSM = gobjGeoApp.Document.CoordSystemsMgr
+        objGeoXformSvc = NOCreateObject("GeoMedia.ServerTransService")
+        ' From the server coordinate system strGUIDIn of ConnIn into the manager's system ...
+        objGeoXformSvc.CreateSimpleTransFromCSMtoServer(theCSM, strGUIDIn, ConnIn.Database, altServerPath)
+        objGeoXformSvc.TransformGeometry(Geometry, altServerPath, Intergraph.GeoMedia.PClient.TransformDirectionConstants.gmtdFromServer)
+        NOReleaseComObject(altServerPath)
+        altServerPath = Nothing
+        ' ... and on into strGUIDOut of ConnOut. Geometry is ByRef and changed in place, as in
+        ' TransformGeometryFromCoordSysMgrToServer.
+        objGeoXformSvc.CreateSimpleTransFromCSMtoServer(theCSM, strGUIDOut, ConnOut.Database, altServerPath)
+        objGeoXformSvc.TransformGeometry(Geometry, altServerPath, Intergraph.GeoMedia.PClient.TransformDirectionConstants.gmtdToServer)
+        NOReleaseComObject(altServerPath)
+        altServerPath = Nothing
+
+        NOReleaseComObject(objGeoXformSvc)
+        objGeoXformSvc = Nothing
+        theCSM = Nothing
     End Sub
     ''' <summary>
     ''' returns field that has (ExtendedPropertySet.Value("KEY") = True
