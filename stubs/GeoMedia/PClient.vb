@@ -247,7 +247,7 @@ Namespace Intergraph.GeoMedia.PClient
         Private m_editMode As Integer
         Private m_query As PDBPipe.Query
 
-        Public Sub New()
+        Friend Sub New()
             Extensions("ExtendedPropertySet") = New ExtendedPropertySetClass()
             Extensions("Notification") = New Notification(Me)
         End Sub
