@@ -19,6 +19,8 @@ Public Class SelectObjectGM
     Private m_objSLS As SmartLocateService
     Private m_objLocatedObjects As LocatedObjectsCollection
     Private m_tmrNotMoved As Timer
+    ' The map view the object was made for. Its mouse moves start the rest timer.
+    Private WithEvents m_objMapView As Intergraph.GeoMedia.MapviewLib.GMMapView
     Private m_lOldPointer As Integer
     Private _enablePickQuick As Boolean
 
@@ -93,8 +95,9 @@ Public Class SelectObjectGM
         ' throws.
         m_objSLS = CType(NOCreateComObject("GeoMedia.SmartLocateService"), SmartLocateService)
         m_objLocatedObjects = CType(NOCreateComObject("GeoMedia.LocatedObjectsCollection"), LocatedObjectsCollection)
+        m_objMapView = gobjGeoApp.ActiveWindow.MapView
         m_lOldPointer = CInt(gobjGeoApp.ActiveWindow.MapView.MousePointer)
-        m_objSLS.PixelTolerance = Felles.modSnap.GetPixelToleranceSnap()
+        m_objSLS.PixelTolerance = modSnap.GetPixelToleranceSnap()
 
         _mapViewTooltip = CType(NOCreateComObject("GMService.MapViewTooltip"), MapViewTooltip)
 
@@ -106,6 +109,21 @@ Public Class SelectObjectGM
         AddHandler m_tmrNotMoved.Tick, AddressOf OnTimerEvent
     End Sub
 
+
+    ' Keeps the cursor's world position, locates the objects there and restarts the rest timer.
+    Private Sub OnMapViewMouseMove(ByVal X As Integer, ByVal Y As Integer) Handles m_objMapView.MouseMove
+        If _ignoreMouseEvents Then Return
+        Dim dblWindowNum As Double
+        m_objMapView.WindowToWorld(X, Y, m_worldX, m_worldY, dblWindowNum)
+        Dim objLocatePoint As PointGeometry = CType(NOCreateComObject("GeoMedia.PointGeometry"), PointGeometry)
+        objLocatePoint.Origin.X = m_worldX
+        objLocatePoint.Origin.Y = m_worldY
+        m_objLocatedObjects.Clear()
+        m_objSLS.Locate(objLocatePoint, m_objMapView, m_objLocatedObjects)
+        NOReleaseComObject(objLocatePoint)
+        m_tmrNotMoved.Enabled = False
+        m_tmrNotMoved.Enabled = True
+    End Sub
 
     ' Before disposing, we need to handle the timer event.
     Private Sub OnTimerEvent(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -125,7 +143,7 @@ Public Class SelectObjectGM
                 ' Get a reference to the MapView object through the gobjGeoApp object.
                 objMapView = objMapWindow.MapView
 
-                Dim ptMouse As Point = Control.MousePosition
+                Dim ptMouse As System.Drawing.Point = Control.MousePosition
                 Dim lhWnd As Integer = objMapView.hWnd
                 Dim pMouse As New Win32API.PointType
                 pMouse.x = ptMouse.X

@@ -392,6 +392,7 @@ L0:
             MarkGeometry = True
 
             If TypeOf objGeom Is PBasic.ArcGeometry Then
+                mobjGeomEditService.AppendGeometry(objGeom, mobjLinearStyle)
             ElseIf TypeOf objGeom Is PBasic.Point Then
                 Dim objGPoint As PBasic.PointGeometry
                 objGPoint = NOCreateObject("GeoMedia.PointGeometry")

@@ -223,7 +223,7 @@ goto_Err:
     ''' keep what the caller passed, so callers should preset them to the input point. snapTol is a
     ''' world distance.
     ''' </summary>
-    Public Sub SnapPointToGeometry(ByVal objSnapToGeo, ByVal inPointX As Double, _
+    Public Sub SnapPointToGeometry(ByVal objSnapToGeo As Object, ByVal inPointX As Double, _
         ByVal inPointY As Double, ByRef snappedPointX As Double, _
         ByRef snappedPointY As Double, Optional ByVal snapTol As Double = 0.1)
 

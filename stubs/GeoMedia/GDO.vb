@@ -34,6 +34,7 @@ Namespace Intergraph.GeoMedia.GDO
     End Interface
 
     Public Class GDatabase
+        Public Property Name As String = ""
         Public ReadOnly Property GTableDefs As New GTableDefs()
 
         ''' <summary>One row with one field holding the largest value of the field, DBNull when no row has one.</summary>

@@ -1,5 +1,8 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.GMService interop types: the host's preference set, a plain
-' store of named values.
+' store of named values, and the map view tooltip, which keeps the located objects it was last given (it shows
+' nothing).
+Imports System.Runtime.InteropServices
+
 Namespace Intergraph.GeoMedia.GMService
 
     Public Class PreferenceSet
@@ -12,6 +15,15 @@ Namespace Intergraph.GeoMedia.GMService
 
         Public Sub SetValue(ByVal name As String, ByVal value As Object)
             m_values(name) = value
+        End Sub
+    End Class
+
+    <ProgId("GMService.MapViewTooltip")>
+    Public Class MapViewTooltip
+        Public ReadOnly Property Located As PView.LocatedObjectsCollection
+
+        Public Sub ProcessTooltip(ByVal located As PView.LocatedObjectsCollection)
+            _Located = located
         End Sub
     End Class
 

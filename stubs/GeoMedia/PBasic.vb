@@ -5,7 +5,7 @@
 ' part of the circle round Origin from Start to End that is longer than a half circle exactly when GreaterThanPi
 ' is set; it has no sense of its own (a half circle runs counter-clockwise from Start).
 ' Every kind that holds data names itself in Type. A BoundaryGeometry is an Exterior area with Holes.
-' It does not: hold text, rectangles or composite polygons (those kinds carry no data yet), or locate.
+' It does not: hold text, rectangles or composite polygons (those kinds carry no data yet).
 Imports System.IO
 Imports System.Runtime.InteropServices
 
@@ -167,8 +167,14 @@ Namespace Intergraph.GeoMedia.PBasic
         End Function
     End Class
 
+    ''' <summary>Locates on a map view (see PView.vb).</summary>
     <ProgId("GeoMedia.SmartLocateService")>
     Public Class SmartLocateService
+        Public Property PixelTolerance As Integer
+
+        Public Sub Locate(ByVal geometry As Object, ByVal mapView As Object, ByVal located As PView.LocatedObjectsCollection)
+            PView.Locator.Locate(geometry, DirectCast(mapView, MapviewLib.GMMapView), PixelTolerance, located)
+        End Sub
     End Class
 
     ''' <summary>The vertices of a geometry and the arc rules, for the services that compute from them.</summary>

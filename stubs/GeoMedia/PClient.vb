@@ -39,6 +39,11 @@ Namespace Intergraph.GeoMedia.PClient
         egOpen
     End Enum
 
+    ''' <summary>The same status as EgNotify, under the name the map code uses.</summary>
+    Public Enum GVNotificationStatusConstants
+        gvnOpen = EgNotify.egOpen
+    End Enum
+
     Public Enum EgSearchType
         egAllFeatures
         egQuery
@@ -78,6 +83,7 @@ Namespace Intergraph.GeoMedia.PClient
         Property Size As Integer
         Property DefaultValue As Object
         Property AllowZeroLength As Boolean
+        ReadOnly Property SourceDatabase As String
         Function GetExtension(ByVal name As String) As Object
     End Interface
 
@@ -129,6 +135,8 @@ Namespace Intergraph.GeoMedia.PClient
         Public Property DefaultValue As Object = DBNull.Value Implements GField.DefaultValue
         Public Property AllowZeroLength As Boolean Implements GField.AllowZeroLength
         Public Property SourceTable As String = "" Implements GDO.GField.SourceTable
+        ''' <summary>Plain: the stand-in's fields name no database.</summary>
+        Public ReadOnly Property SourceDatabase As String = "" Implements GField.SourceDatabase
 
         Public Property Value As Object Implements GDO.GField.Value
             Get
@@ -381,6 +389,20 @@ Namespace Intergraph.GeoMedia.PClient
         Public Sub Close() Implements GRecordset.Close
             m_open = False
         End Sub
+
+        ''' <summary>The current row's number; setting it moves to that row.</summary>
+        Public Property Bookmark As Object
+            Get
+                CheckOpen()
+                Return m_position
+            End Get
+            Set(ByVal value As Object)
+                CheckOpen()
+                If CInt(value) < 0 OrElse CInt(value) >= Rows.Count Then Throw New ArgumentException("No row " & CStr(value))
+                m_editMode = 0
+                m_position = CInt(value)
+            End Set
+        End Property
     End Class
 
     ''' <summary>The originating pipe, which is also its output recordset.</summary>
@@ -513,11 +535,21 @@ Namespace Intergraph.GeoMedia.PClient
         Public Sub Reopen()
             m_recordset.Reopen()
         End Sub
+
+        ''' <summary>Nothing listens in the stand-in.</summary>
+        Public Sub BroadcastMembershipChange()
+        End Sub
     End Class
 
+    ''' <summary>
+    ''' The geometries appended with their styles, in order, drawn on the map view it is bound to (the view lists it).
+    ''' RemoveGeometry takes a 1-based index or the geometry itself (its first appearance).
+    ''' </summary>
     <ProgId("GeoMedia.GeometryEditService")>
     Public Class GeometryEditService
         Private ReadOnly m_geometries As New List(Of Object)
+        Private ReadOnly m_styles As New List(Of Object)
+        Private m_mapView As Object
 
         Public Function GeometryCount() As Integer
             Return m_geometries.Count
@@ -529,7 +561,35 @@ Namespace Intergraph.GeoMedia.PClient
 
         Public Sub AppendGeometry(ByVal geometry As Object, Optional ByVal style As Object = Nothing)
             m_geometries.Add(geometry)
+            m_styles.Add(style)
         End Sub
+
+        Public Function GetGeometryStyle(ByVal index As Integer) As Object
+            Return m_styles(index - 1)
+        End Function
+
+        Public Sub RemoveGeometry(ByVal indexOrGeometry As Object)
+            Dim i = If(TypeOf indexOrGeometry Is IConvertible, CInt(indexOrGeometry) - 1, m_geometries.IndexOf(indexOrGeometry))
+            If i < 0 OrElse i >= m_geometries.Count Then Throw New ArgumentException("The service holds no such geometry")
+            m_geometries.RemoveAt(i)
+            m_styles.RemoveAt(i)
+        End Sub
+
+        Public Sub RemoveAllGeometries()
+            m_geometries.Clear()
+            m_styles.Clear()
+        End Sub
+
+        Public Property MapView As Object
+            Get
+                Return m_mapView
+            End Get
+            Set(ByVal value As Object)
+                TryCast(m_mapView, MapviewLib.GMMapView)?.GeometryEditServices.Remove(Me)
+                m_mapView = value
+                TryCast(value, MapviewLib.GMMapView)?.GeometryEditServices.Add(Me)
+            End Set
+        End Property
     End Class
 
     <ProgId("GeoMedia.GeometryStorageService")>
