@@ -9,7 +9,8 @@
 ' 0-based, as the code reads an area style: child 0 holds the boundary, a line style, child 1 the fill); a name
 ' the kind lacks throws. A symbol file is the stand-in's own format: a text file with one symbol name a line.
 ' Locate finds the rows of the locatable layers whose geometry lies within PixelTolerance pixels of the locate
-' geometry (through the view's window-to-world mapping) and appends them, up to MaxNumOfObjects (none: no cap).
+' geometry (through the view's window-to-world mapping): they replace what the collection held, up to
+' MaxNumOfObjects (0 or less: no cap), in legend and row order.
 ' Snap types (bits): 1 a vertex, 2 the nearest point on an edge (an area's boundary); vertices win.
 ' It does not: draw, load symbols, hold symbol graphics, snap to anything else, or give a snapped edge point a Z.
 Imports System.IO
@@ -464,6 +465,7 @@ Namespace Intergraph.GeoMedia.PView
         Friend Sub Locate(ByVal geometry As Object, ByVal view As MapviewLib.GMMapView, ByVal pixels As Integer, ByVal located As LocatedObjectsCollection)
             Dim target = Nts.ToNts(geometry)
             Dim tolerance = WorldDistance(view, pixels)
+            located.Clear()
             For Each entry As LegendEntry In view.Legend.LegendEntries
                 Dim rs = TryCast(entry.InputRecordset, PClient.GRecordsetClass)
                 If Not entry.Locatable OrElse rs Is Nothing Then Continue For
