@@ -7,6 +7,7 @@
 ' rows that pass its Filter (a SQL WHERE fragment evaluated by System.Data) and its spatial filter (intersect,
 ' tested by NetTopologySuite), and writes updates to the table.
 ' The geometry storage service writes geometries to blobs of the stand-in's own format (see PBasic.vb).
+' The geometry edit service holds geometries with their styles for the map view it is bound to; it draws nothing.
 ' Coordinate transforms only move coordinates by the difference in false easting and northing of two systems
 ' that differ in nothing else; anything else raises an error: the stand-in does not reproject.
 ' It does not: evaluate filters on geometry fields, measure in any unit but the stored coordinates (arcs along

@@ -11,8 +11,9 @@
 ' Locate finds the rows of the locatable layers whose geometry lies within PixelTolerance pixels of the locate
 ' geometry (through the view's window-to-world mapping): they replace what the collection held, up to
 ' MaxNumOfObjects (0 or less: no cap), in legend and row order.
-' Snap types (bits): 1 a vertex, 2 the nearest point on an edge (an area's boundary); vertices win.
-' It does not: draw, load symbols, hold symbol graphics, snap to anything else, or give a snapped edge point a Z.
+' Snap types (bits): 1 a vertex, 2 the nearest point on an edge (an area's boundary); vertices win; arcs count
+' by their stroked points.
+' It does not: draw, load data, hold symbol graphics, snap to anything else, or give a snapped edge point a Z.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Intergraph.GeoMedia.Topology
@@ -35,19 +36,16 @@ Namespace Intergraph.GeoMedia.PView
     End Enum
 
     Public Enum GMLegendEntryLoadStatusConstants
-        gmlssNotLoaded
-        gmlssReady
-        gmlssReadyErrors
+        gmlssReady = 1
+        gmlssReadyErrors = 2
     End Enum
 
     Public Enum LegendEntryPurposeConstants
-        gmgpLegendEntry
-        gmgpLegendGroup
+        gmgpLegendGroup = 1
     End Enum
 
     Public Enum LegendEntriesAccessConstants
-        AccessIndex
-        AccessNameKey
+        AccessNameKey = 1
     End Enum
 
     Public Enum EnableSnapTypeConstants
