@@ -1,7 +1,7 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.AdvGeoMathSvc interop types: the advanced math service computes
-' real results from the stand-in's geometries (segment and arc intersections, projection, deep copies, arc
-' chord and midpoint). Arcs follow the stand-in's rule in PBasic.vb. It does not intersect extensions of
-' segments, nor report overlaps: parallel segments and arcs on one circle give type 0.
+' real results from the stand-in's geometries (segment and arc intersections, projection, point equality, deep
+' copies, arc chord and midpoint). Arcs follow the stand-in's rule in PBasic.vb. It does not intersect
+' extensions of segments, nor report overlaps: parallel segments and arcs on one circle give type 0.
 Imports System.Runtime.InteropServices
 Imports Intergraph.GeoMedia.PBasic
 

@@ -1,10 +1,9 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.ExtendedPSLib interop types: the property-set interface that
-' PClient's ExtendedPropertySetClass also implements (see PClient.vb).
+' PClient's ExtendedPropertySetClass also implements (see PClient.vb), with only the GetValue the library reads.
 Namespace Intergraph.GeoMedia.ExtendedPSLib
 
     Public Interface ExtendedPropertySet
         Function GetValue(ByVal name As String) As Object
-        Sub SetValue(ByVal name As String, ByVal value As Object)
     End Interface
 
 End Namespace

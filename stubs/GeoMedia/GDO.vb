@@ -19,15 +19,11 @@ Namespace Intergraph.GeoMedia.GDO
 
     ''' <summary>0-based by ordinal, or by name without regard to case; throws for a field that is not there.</summary>
     Public Interface GFields
-        Inherits IEnumerable
-        ReadOnly Property Count As Integer
         Default ReadOnly Property Item(ByVal index As Object) As GField
     End Interface
 
     Public Interface GField
         Property Name As String
-        Property Type As Short
-        Property SubType As Integer
         Property CoordSystemGUID As Object
         Property Value As Object
         ReadOnly Property SourceTable As String

@@ -13,7 +13,7 @@ Namespace Intergraph.GeoMedia.GeoMedia
 
         ''' <summary>The window the host shows: set by the caller, Nothing until then.</summary>
         Public Property ActiveWindow As Object
-        Public Property Document As Object = New Document()
+        Public ReadOnly Property Document As Object = New Document()
         Public ReadOnly Property PreferenceSet As Object = New GMService.PreferenceSet()
 
         ''' <summary>Makes the class whose ProgId attribute fits, as CreateObject does.</summary>
@@ -43,25 +43,8 @@ Namespace Intergraph.GeoMedia.GeoMedia
         Public ReadOnly Property StyleFolder As New PView.StyleFolder()
     End Class
 
-    ''' <summary>The document's windows, 1-based.</summary>
     Public Class Windows
-        Private ReadOnly m_items As New List(Of Object)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        Public Sub Add(ByVal window As Object)
-            m_items.Add(window)
-        End Sub
+        Inherits PBasic.OneBasedList(Of Object)
     End Class
 
     Public Class MapWindow

@@ -1,11 +1,12 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.MapviewLib interop types. The map view belongs to the host and
 ' can't be had here: a plain state holder with its own coordinate system manager and legend, a linear
-' window-to-world mapping a caller sets (world X grows right and Y up from WorldLeft, WorldTop at the window's
-' top-left pixel, WorldPerPixel world units a pixel), and a mouse-move event a caller raises. It counts its
-' refreshes and fits, and lists the geometry edit services bound to it. It draws nothing.
+' window-to-world mapping a caller sets (world X grows right and Y up from WorldLeft, WorldTop at the top-left
+' pixel of a window 800 by 600 pixels, WorldPerPixel world units a pixel), and a mouse-move event a caller
+' raises. It counts its refreshes and fits, and lists the geometry edit services bound to it. It draws nothing.
 Namespace Intergraph.GeoMedia.MapviewLib
 
     Public Class GMMapView
+        Private Const WindowWidth = 800, WindowHeight = 600
         Public ReadOnly Property CoordSystemsMgr As PCSS.CoordSystemsMgr = New PCSS.CoordSystemsMgrClass()
         Public ReadOnly Property Legend As New PView.Legend()
         Public ReadOnly Property GeometryEditServices As New List(Of PClient.GeometryEditService)
@@ -14,8 +15,6 @@ Namespace Intergraph.GeoMedia.MapviewLib
         Public Property WorldLeft As Double
         Public Property WorldTop As Double
         Public Property WorldPerPixel As Double = 1
-        Public Property WindowWidth As Integer = 800
-        Public Property WindowHeight As Integer = 600
         Public ReadOnly Property RefreshCount As Integer
         Public ReadOnly Property FitCount As Integer
 

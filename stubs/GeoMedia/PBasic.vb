@@ -1,6 +1,7 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.PBasic interop types: geometries that hold real coordinates.
 ' Collections are 1-based; Points.Add stores a copy, while Start, End, Origin, Points and Item hand out the
-' stored objects. Each kind is a class of its own (none inherits another), told apart by TypeOf.
+' stored objects. Each kind is a class of its own (none inherits another), told apart by TypeOf. OneBasedList,
+' no kind, is the stand-in's plain 1-based list that collections here and in other files build on.
 ' A PolygonGeometry keeps its vertices as given: a closed ring repeats its first vertex. An ArcGeometry is the
 ' part of the circle round Origin from Start to End that is longer than a half circle exactly when GreaterThanPi
 ' is set; it has no sense of its own (a half circle runs counter-clockwise from Start).
@@ -11,6 +12,32 @@ Imports System.Runtime.InteropServices
 
 Namespace Intergraph.GeoMedia.PBasic
 
+    ''' <summary>The stand-in's plain 1-based list (no kind): Count, Item, Add, For Each.</summary>
+    Public MustInherit Class OneBasedList(Of T)
+        Implements IEnumerable
+        Friend ReadOnly Items As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Items.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal index As Integer) As T
+            Get
+                Return Items(index - 1)
+            End Get
+        End Property
+
+        Public Overridable Sub Add(ByVal item As T)
+            Items.Add(item)
+        End Sub
+
+        Public Overridable Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Items.GetEnumerator()
+        End Function
+    End Class
+
     <ProgId("GeoMedia.Point")>
     Public Class point
         Implements AdvGeoMathSvc.point, GeoMathSvc.point
@@ -19,35 +46,18 @@ Namespace Intergraph.GeoMedia.PBasic
         Public Property Z As Double Implements AdvGeoMathSvc.point.Z, GeoMathSvc.point.Z
     End Class
 
+    ''' <summary>Add stores a copy of the point.</summary>
     <ProgId("GeoMedia.Points")>
     Public Class Points
-        Implements IEnumerable
-        Private ReadOnly m_items As New List(Of point)
+        Inherits OneBasedList(Of point)
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As point
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        ''' <summary>Appends a copy of the point.</summary>
-        Public Sub Add(ByVal p As point)
-            m_items.Add(CopyPoint(p))
+        Public Overrides Sub Add(ByVal p As point)
+            Items.Add(CopyPoint(p))
         End Sub
 
         Public Sub Remove(ByVal index As Integer)
-            m_items.RemoveAt(index - 1)
+            Items.RemoveAt(index - 1)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_items.GetEnumerator()
-        End Function
     End Class
 
     <ProgId("GeoMedia.Vector")>
@@ -101,30 +111,8 @@ Namespace Intergraph.GeoMedia.PBasic
 
     <ProgId("GeoMedia.CompositePolylineGeometry")>
     Public Class CompositePolylineGeometry
-        Implements IEnumerable
-        Private ReadOnly m_items As New List(Of Object)
-
+        Inherits OneBasedList(Of Object)
         Public ReadOnly Property Type As String = "CompositePolylineGeometry"
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        Public Sub Add(ByVal geometry As Object)
-            m_items.Add(geometry)
-        End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_items.GetEnumerator()
-        End Function
     End Class
 
     Public Class CompositePolygonGeometry
@@ -141,30 +129,8 @@ Namespace Intergraph.GeoMedia.PBasic
 
     <ProgId("GeoMedia.GeometryCollection")>
     Public Class GeometryCollection
-        Implements IEnumerable
-        Private ReadOnly m_items As New List(Of Object)
-
+        Inherits OneBasedList(Of Object)
         Public ReadOnly Property Type As String = "GeometryCollection"
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        Public Sub Add(ByVal geometry As Object)
-            m_items.Add(geometry)
-        End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_items.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>Locates on a map view (see PView.vb).</summary>

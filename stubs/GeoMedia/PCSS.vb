@@ -6,9 +6,7 @@
 Namespace Intergraph.GeoMedia.PCSS
 
     Public Enum CSGeodeticDatumConstants
-        NGO1948 = 75
         EUREF89 = 49
-        European1950 = 4
     End Enum
 
     Public Enum CSSReferenceSpaceConstants

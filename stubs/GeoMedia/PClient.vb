@@ -82,7 +82,6 @@ Namespace Intergraph.GeoMedia.PClient
         Inherits IEnumerable
         ReadOnly Property Count As Integer
         Default ReadOnly Property Item(ByVal index As Object) As GField
-        Sub Append(ByVal field As GField)
     End Interface
 
     Public Interface GField
@@ -126,7 +125,7 @@ Namespace Intergraph.GeoMedia.PClient
             Return value
         End Function
 
-        Public Sub SetValue(ByVal name As String, ByVal value As Object) Implements ExtendedPropertySet.SetValue, ExtendedPSLib.ExtendedPropertySet.SetValue
+        Public Sub SetValue(ByVal name As String, ByVal value As Object) Implements ExtendedPropertySet.SetValue
             m_values(name) = value
         End Sub
     End Class
@@ -139,8 +138,8 @@ Namespace Intergraph.GeoMedia.PClient
         Private m_properties As New ExtendedPropertySetClass()
 
         Public Property Name As String Implements GDO.GField.Name, GField.Name
-        Public Property Type As Short Implements GDO.GField.Type, GField.Type
-        Public Property SubType As Integer Implements GDO.GField.SubType, GField.SubType
+        Public Property Type As Short Implements GField.Type
+        Public Property SubType As Integer Implements GField.SubType
         ''' <summary>The GUID of the field's coordinate system (see PCSS.CoordSystem); DBNull for none.</summary>
         Public Property CoordSystemGUID As Object = DBNull.Value Implements GDO.GField.CoordSystemGUID, GField.CoordSystemGUID
         Public Property Size As Integer Implements GField.Size
@@ -201,7 +200,7 @@ Namespace Intergraph.GeoMedia.PClient
             Me.List = list
         End Sub
 
-        Public ReadOnly Property Count As Integer Implements GDO.GFields.Count, GFields.Count
+        Public ReadOnly Property Count As Integer Implements GFields.Count
             Get
                 Return List.Count
             End Get
@@ -224,7 +223,7 @@ Namespace Intergraph.GeoMedia.PClient
             End Get
         End Property
 
-        Public Sub Append(ByVal field As GField) Implements GFields.Append
+        Public Sub Append(ByVal field As GField)
             List.Add(DirectCast(field, GFieldClass))
         End Sub
 
@@ -503,25 +502,8 @@ Namespace Intergraph.GeoMedia.PClient
         End Sub
     End Class
 
-    ''' <summary>The document's connections, 1-based.</summary>
     Public Class Connections
-        Private ReadOnly m_items As New List(Of Connection)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Connection
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        Public Sub Add(ByVal connection As Connection)
-            m_items.Add(connection)
-        End Sub
+        Inherits PBasic.OneBasedList(Of Connection)
     End Class
 
     Public Class SpatialFilter

@@ -64,9 +64,8 @@ Namespace Intergraph.GeoMedia.PView
     End Class
 
     Public Class LegendEntries
-        Implements IEnumerable
+        Inherits PBasic.OneBasedList(Of LegendEntry)
         Private Shared s_named As Integer
-        Private ReadOnly m_items As New List(Of LegendEntry)
         ''' <summary>For the legend's list of layers: the legend's tree, which follows it.</summary>
         Private ReadOnly m_tree As LegendEntries
 
@@ -76,44 +75,33 @@ Namespace Intergraph.GeoMedia.PView
 
         Public Property AccessMode As LegendEntriesAccessConstants
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As LegendEntry
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
         ''' <summary>At the end, or so that the entry becomes item index.</summary>
         Public Sub Append(ByVal entry As LegendEntry, Optional ByVal index As Integer = 0)
             If entry.Name = "" Then
                 s_named += 1
                 entry.Name = "LegendEntry" & s_named
             End If
-            Dim at = If(index < 1, m_items.Count, index - 1)
-            m_items.Insert(at, entry)
-            m_tree?.m_items.Insert(Math.Min(at, m_tree.Count), entry)
+            Dim at = If(index < 1, Items.Count, index - 1)
+            Items.Insert(at, entry)
+            m_tree?.Items.Insert(Math.Min(at, m_tree.Count), entry)
         End Sub
 
         Public Sub Remove(ByVal index As Integer)
-            Dim entry = m_items(index - 1)
-            m_items.RemoveAt(index - 1)
+            Dim entry = Items(index - 1)
+            Items.RemoveAt(index - 1)
             m_tree?.Drop(entry)
         End Sub
 
         Private Sub Drop(ByVal entry As LegendEntry)
-            m_items.Remove(entry)
-            For Each e In m_items
+            Items.Remove(entry)
+            For Each e In Items
                 e.GroupEntries.Drop(entry)
             Next
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_items.ToList().GetEnumerator()
+        ''' <summary>Over a copy, so that entries can be removed meanwhile.</summary>
+        Public Overrides Function GetEnumerator() As IEnumerator
+            Return Items.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -303,25 +291,8 @@ Namespace Intergraph.GeoMedia.PView
         Public ReadOnly Property Styles As New Styles()
     End Class
 
-    ''' <summary>The document's named styles, 1-based.</summary>
     Public Class Styles
-        Private ReadOnly m_items As New List(Of StyleDefinition)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As StyleDefinition
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
-        Public Sub Add(ByVal style As StyleDefinition)
-            m_items.Add(style)
-        End Sub
+        Inherits PBasic.OneBasedList(Of StyleDefinition)
     End Class
 
 #End Region
@@ -368,25 +339,12 @@ Namespace Intergraph.GeoMedia.PView
         End Function
     End Class
 
-    ''' <summary>1-based.</summary>
     Public Class SymbolNames
-        Private ReadOnly m_names As String()
+        Inherits PBasic.OneBasedList(Of String)
 
         Friend Sub New(ByVal names As String())
-            m_names = names
+            Items.AddRange(names)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_names.Length
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As String
-            Get
-                Return m_names(index - 1)
-            End Get
-        End Property
     End Class
 
     Public Class Symbol
@@ -405,31 +363,14 @@ Namespace Intergraph.GeoMedia.PView
 
 #Region "Locating and snapping"
 
+    ''' <summary>Items are LocatedObjects.</summary>
     <ProgId("GeoMedia.LocatedObjectsCollection")>
     Public Class LocatedObjectsCollection
-        Private ReadOnly m_items As New List(Of Object)
-
+        Inherits PBasic.OneBasedList(Of Object)
         Public Property MaxNumOfObjects As Integer
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        ''' <summary>1-based; a LocatedObject.</summary>
-        Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
-
         Public Sub Clear()
-            m_items.Clear()
-        End Sub
-
-        Friend Sub Add(ByVal located As LocatedObject)
-            m_items.Add(located)
+            Items.Clear()
         End Sub
     End Class
 
@@ -513,7 +454,7 @@ Namespace Intergraph.GeoMedia.PView
             End If
             Dim g = Nts.ToNts(geometry)
             If (SnapTypes And 2) = 0 OrElse g.Dimension = Dimension.Point Then Return False
-            Dim onEdge = DistanceOp.NearestPoints(If(g.Dimension = Dimension.Surface, g.Boundary, g), New GeometryFactory().CreatePoint(at))(0)
+            Dim onEdge = DistanceOp.NearestPoints(If(g.Dimension = Dimension.Surface, g.Boundary, g), Nts.Factory.CreatePoint(at))(0)
             If at.Distance(onEdge) > SnapTolerance Then Return False
             snapPoint = New PBasic.point With {.X = onEdge.X, .Y = onEdge.Y} : snapType = 2 : distance = at.Distance(onEdge)
             Return True

@@ -15,7 +15,6 @@ Namespace Intergraph.GeoMedia.Topology
 
     <ProgId("GeoMedia.TopoFactory")>
     Public Class TopoFactory
-        Private Shared ReadOnly Factory As New GeometryFactory()
         Private ReadOnly m_inputs As New List(Of Geometry)
         Private m_groups As Integer
 
@@ -39,11 +38,11 @@ Namespace Intergraph.GeoMedia.Topology
 
         ''' <summary>The union of every input, on a grid of the tolerance, as a blob; Nothing when it is empty.</summary>
         Public Function GetMergedGeometryBlob(ByVal tolerance As Double, ByVal maxBreaks As Integer, ByRef success As Integer, ByRef outputId As Integer) As Object
-            Dim merged = UnaryUnionNG.Union(Factory.BuildGeometry(m_inputs), New PrecisionModel(1 / tolerance))
+            Dim merged = UnaryUnionNG.Union(Nts.Factory.BuildGeometry(m_inputs), New PrecisionModel(1 / tolerance))
             If merged.Dimension = Dimension.Curve Then
                 Dim joiner As New LineMerger()
                 joiner.Add(merged)
-                merged = Factory.BuildGeometry(joiner.GetMergedLineStrings())
+                merged = Nts.Factory.BuildGeometry(joiner.GetMergedLineStrings())
             End If
             Dim result = FromNts(merged)
             success = If(result Is Nothing, 0, 1)
@@ -92,7 +91,7 @@ Namespace Intergraph.GeoMedia.Topology
     End Class
 
     Friend Module Nts
-        Private ReadOnly Factory As New GeometryFactory()
+        Friend ReadOnly Factory As New GeometryFactory()
 
         Friend Function ToNts(ByVal g As Object) As Geometry
             If TypeOf g Is PB.GeometryCollection OrElse TypeOf g Is PB.CompositePolylineGeometry Then
