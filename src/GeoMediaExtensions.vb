@@ -1472,7 +1472,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Dim activeWindow As Object
         Dim mapView As MapviewLib.GMMapView = Nothing
 
-        activeWindow = gobjGeoApp.ActiveWindow
+        activeWindow = application.ActiveWindow
         ' Returns Nothing when there is no active window or it is not a map window.
         If TypeOf activeWindow Is GeoMedia.MapWindow Then
             mapView = CType(CType(activeWindow, GeoMedia.MapWindow).MapView, MapviewLib.GMMapView)

@@ -1,6 +1,5 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.GMService interop types: the host's preference set, a plain
-' store of named values, and the map view tooltip, which keeps the located objects it was last given (it shows
-' nothing).
+' store of named values, and the map view tooltip, which takes the located objects and shows nothing.
 Imports System.Runtime.InteropServices
 
 Namespace Intergraph.GeoMedia.GMService
@@ -20,10 +19,7 @@ Namespace Intergraph.GeoMedia.GMService
 
     <ProgId("GMService.MapViewTooltip")>
     Public Class MapViewTooltip
-        Public ReadOnly Property Located As PView.LocatedObjectsCollection
-
         Public Sub ProcessTooltip(ByVal located As PView.LocatedObjectsCollection)
-            _Located = located
         End Sub
     End Class
 

@@ -9,6 +9,8 @@ Public Class MapTests
     <Fact>
     Public Sub ActiveMapViewIsFoundAndRefreshed()
         Assert.Same(View, App.GetMapView())
+        Dim other As New GeoMedia.Application With {.ActiveWindow = New GeoMedia.MapWindow()}
+        Assert.Same(other.ActiveWindow.MapView, other.GetMapView())
         App.RefreshActiveMapView()
         Assert.Equal(1, View.RefreshCount)
         App.ActiveWindow = New Object()
@@ -79,8 +81,16 @@ Public Class MapTests
         View.WorldLeft = 1000 : View.WorldTop = 10
         Dim hover As New SelectObjectGM()
         Assert.True(hover.IgnoreMouseEvents)
+        Dim located = CType(Field(hover, "m_objLocatedObjects"), LocatedObjectsCollection)
+        Dim timer = CType(Field(hover, "m_tmrNotMoved"), System.Windows.Forms.Timer)
+        View.RaiseMouseMove(5, 5)
+        Assert.Equal(0, located.Count)
         hover.IgnoreMouseEvents = False
         View.RaiseMouseMove(5, 5)
+        Assert.Equal(1, located.Item(1).Bookmark)
+        Assert.True(timer.Enabled)
+        View.RaiseMouseMove(300, 300)
+        Assert.Equal(0, located.Count)
         hover.Dispose()
         Assert.True(hover.IgnoreMouseEvents)
         View.RaiseMouseMove(5, 5)
@@ -88,4 +98,8 @@ Public Class MapTests
         App.ActiveWindow = Nothing
         Assert.ThrowsAny(Of Exception)(Function() New SelectObjectGM())
     End Sub
+
+    Private Shared Function Field(owner As Object, name As String) As Object
+        Return owner.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(owner)
+    End Function
 End Class
