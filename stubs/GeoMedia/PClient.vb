@@ -250,7 +250,8 @@ Namespace Intergraph.GeoMedia.PClient
         ''' <summary>The table's rows, where added rows go too; Nothing for a recordset on no table.</summary>
         Friend Store As List(Of Object())
         Private m_open As Boolean
-        Private m_position As Integer
+        ''' <summary>The row the cursor stands on; Rows.Count or more at EOF.</summary>
+        Friend Property Position As Integer
         Private m_buffer As Object()
         Private m_editMode As Integer
         Private m_query As PDBPipe.Query
@@ -276,7 +277,7 @@ Namespace Intergraph.GeoMedia.PClient
         Friend Sub Reopen()
             m_open = False
             Pull?.Invoke()
-            m_position = 0
+            Position = 0
             m_editMode = 0
             m_open = True
         End Sub
@@ -289,7 +290,7 @@ Namespace Intergraph.GeoMedia.PClient
             CheckOpen()
             If m_editMode <> 0 Then Return m_buffer(ordinal)
             If EOF Then Throw New InvalidOperationException("No current row")
-            Return Rows(m_position)(ordinal)
+            Return Rows(Position)(ordinal)
         End Function
 
         Friend Sub WriteValue(ByVal ordinal As Integer, ByVal value As Object)
@@ -313,7 +314,7 @@ Namespace Intergraph.GeoMedia.PClient
         Public ReadOnly Property EOF As Boolean Implements GDO.GRecordset.EOF, GRecordset.EOF
             Get
                 CheckOpen()
-                Return m_position >= Rows.Count
+                Return Position >= Rows.Count
             End Get
         End Property
 
@@ -353,19 +354,19 @@ Namespace Intergraph.GeoMedia.PClient
         Public Sub MoveFirst() Implements GDO.GRecordset.MoveFirst, GRecordset.MoveFirst
             CheckOpen()
             m_editMode = 0
-            m_position = 0
+            Position = 0
         End Sub
 
         Public Sub MoveLast() Implements GRecordset.MoveLast
             CheckOpen()
             m_editMode = 0
-            m_position = Math.Max(0, Rows.Count - 1)
+            Position = Math.Max(0, Rows.Count - 1)
         End Sub
 
         Public Sub MoveNext() Implements GDO.GRecordset.MoveNext, GRecordset.MoveNext
             CheckOpen()
             m_editMode = 0
-            If m_position < Rows.Count Then m_position += 1
+            If Position < Rows.Count Then Position += 1
         End Sub
 
         Public Sub AddNew() Implements GRecordset.AddNew
@@ -379,7 +380,7 @@ Namespace Intergraph.GeoMedia.PClient
             CheckOpen()
             If Not Updatable Then Throw New InvalidOperationException("The recordset is not updatable")
             If EOF Then Throw New InvalidOperationException("No current row")
-            m_buffer = DirectCast(Rows(m_position).Clone(), Object())
+            m_buffer = DirectCast(Rows(Position).Clone(), Object())
             m_editMode = 1
         End Sub
 
@@ -390,9 +391,9 @@ Namespace Intergraph.GeoMedia.PClient
             If m_editMode = 2 Then
                 Rows.Add(m_buffer)
                 Store?.Add(m_buffer)
-                m_position = Rows.Count - 1
+                Position = Rows.Count - 1
             Else
-                m_buffer.CopyTo(Rows(m_position), 0)
+                m_buffer.CopyTo(Rows(Position), 0)
             End If
             m_editMode = 0
         End Sub
@@ -405,13 +406,13 @@ Namespace Intergraph.GeoMedia.PClient
         Public Property Bookmark As Object
             Get
                 CheckOpen()
-                Return m_position
+                Return Position
             End Get
             Set(ByVal value As Object)
                 CheckOpen()
                 If CInt(value) < 0 OrElse CInt(value) >= Rows.Count Then Throw New ArgumentException("No row " & CStr(value))
                 m_editMode = 0
-                m_position = CInt(value)
+                Position = CInt(value)
             End Set
         End Property
     End Class
@@ -474,7 +475,7 @@ Namespace Intergraph.GeoMedia.PClient
                 For Each r In rows
                     table.Rows.Add(r)
                 Next
-                Return table.Select(filter).Select(Function(dr) rows(table.Rows.IndexOf(dr))).ToList()
+                Return table.Select(filter).Select(Function(dr) table.Rows.IndexOf(dr)).OrderBy(Function(i) i).Select(Function(i) rows(i)).ToList()
             End Using
         End Function
 

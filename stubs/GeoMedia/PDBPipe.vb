@@ -1,6 +1,7 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.PDBPipe interop types: pipes over the stand-in's in-memory
 ' recordsets (see PClient.vb), and the document's query folders. A pipe's output is filled when first read and
-' again whenever it is reopened, each time reopening its input first, so a whole chain is pulled anew.
+' again whenever it is reopened, each time reopening its input first, so a whole chain is pulled anew; the input
+' is left on its row. A new output opens where its input stands, or on its first row where the input stands on none.
 ' The attribute filter takes a SQL WHERE fragment (System.Data); the transform pipe moves the geometry field
 ' as PClient's ServerTransService does; custom-data and in-memory outputs hold the rows added to them.
 ' The functional-attributes pipe evaluates one attribute, nested calls of CENTERPOINT, COMPRESS, FILTERAREAL,
@@ -28,11 +29,21 @@ Namespace Intergraph.GeoMedia.PDBPipe
                     m_output.Extensions(Me.GetType().Name) = Me
                     m_output.Extensions("ExtendedPropertySet") = input.Extensions("ExtendedPropertySet")
                     m_output.Pull = Sub()
+                                        Dim at = input.Position
                                         input.Reopen()
+                                        input.Position = at
                                         m_output.Rows.Clear()
                                         Fill(m_output, input)
                                     End Sub
                     m_output.Reopen()
+                    ' A new output stands on the first row filled from the input's current row or a later one.
+                    If input.Position < input.Rows.Count Then
+                        Dim head As New GRecordsetClass(), filled As New GRecordsetClass()
+                        head.SetFields(input.Fields)
+                        head.Rows.AddRange(input.Rows.Take(input.Position))
+                        Fill(filled, head)
+                        m_output.Position = filled.Rows.Count
+                    End If
                 End If
                 Return m_output
             End Get

@@ -49,7 +49,10 @@ Public Class MarkObjectsTests
         other.CoordSystemsMgr.CoordSystem.RefSpaceMgr.ProjSpace.FalseEasting = 2000
         m_marks.SetMapView(other)
         m_marks.SetMapView(Nothing)
-        m_marks.RS_MarkCurrent(Open("Roads", "ID > 2"))
+        Dim rs = Open("Roads", "ID > 1")
+        rs.MoveNext()
+        m_marks.RS_MarkCurrent(rs)
+        Assert.Equal(3, rs.GFields("ID").Value)
         Assert.Equal(2, m_marks.MarkId(Conn, "Roads", 9, "ID"))
         Assert.Equal({1005.0, 2009}, Xs(other))
     End Sub

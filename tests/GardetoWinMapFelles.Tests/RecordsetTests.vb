@@ -106,7 +106,7 @@ Public Class RecordsetTests
 
     <Fact>
     Public Sub QueryRecordsetIsNarrowedByAFilterPipe()
-        Assert.Equal({1.0, 1001, 1, 3, 1009, 1}, Rows(modRecordset.GetRecordset(Nothing, Conn, "Roads", "ID <> 2", nOption:=EgSearchType.egQuery)))
+        Assert.Equal({1.0, 1001, 1, 2, 1005, 5}, Rows(modRecordset.GetRecordset(Nothing, Conn, "Roads", "NAME > 'E'", nOption:=EgSearchType.egQuery)))
         Assert.Equal(3, modRecordset.FindQueryRecordset(Conn, "Roads").RecordCount)
         Assert.Null(modRecordset.GetRecordset(View, Conn, "Roads", "", nOption:=7))
     End Sub
