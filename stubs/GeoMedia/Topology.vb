@@ -1,7 +1,7 @@
 ' Stand-in for GeoMedia's Intergraph.GeoMedia.Topology interop types: the factory merges (unions) every
 ' geometry fed to it into one, handed on to NetTopologySuite, in X and Y only. Lines are then joined end to end
-' where they meet; what stays apart comes back as a GeometryCollection. It does not keep holes, input groups
-' apart, or use the number of breaks; the TopoSystem is only named.
+' where they meet; what stays apart comes back as a GeometryCollection, and an area with holes as a
+' BoundaryGeometry. It does not keep input groups apart, or use the number of breaks; the TopoSystem is only named.
 ' Nts turns the stand-in's geometries into NetTopologySuite's for the other services (arcs by their stroked
 ' points, a boundary as a polygon with holes), and finds centre points.
 Imports System.Runtime.InteropServices
@@ -71,7 +71,11 @@ Namespace Intergraph.GeoMedia.Topology
                 Return p
             End If
             If TypeOf g Is Polygon AndAlso DirectCast(g, Polygon).NumInteriorRings > 0 Then
-                Throw New NotSupportedException("The stand-in keeps no holes")
+                Dim boundary As New PB.BoundaryGeometry With {.Exterior = FromNts(Nts.Factory.CreatePolygon(DirectCast(g, Polygon).Shell))}
+                For Each hole In DirectCast(g, Polygon).Holes
+                    boundary.Holes.Add(FromNts(Nts.Factory.CreatePolygon(hole)))
+                Next
+                Return boundary
             End If
             Dim points As PB.Points
             Dim result As Object
@@ -120,6 +124,7 @@ Namespace Intergraph.GeoMedia.Topology
             Dim c = If(n.Dimension = Dimension.Curve, New LengthIndexedLine(n).ExtractPoint(n.Length / 2), n.InteriorPoint.Coordinate)
             Dim result As New PB.PointGeometry()
             result.Origin.X = c.X : result.Origin.Y = c.Y
+            If TypeOf n Is Point Then result.Origin.Z = PB.Vertices(g).First().Z
             Return result
         End Function
     End Module

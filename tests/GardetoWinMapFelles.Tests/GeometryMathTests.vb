@@ -14,6 +14,22 @@ Public Class GeometryMathTests
     End Sub
 
     <Fact>
+    Public Sub MergeRoundACourtyardKeepsItsHole()
+        Dim merged = DirectCast(geomath_MergeObjects(Group(Polygon(0, 0, 6, 0, 6, 2, 0, 2), Polygon(0, 4, 6, 4, 6, 6, 0, 6),
+                                                           Polygon(0, 2, 2, 2, 2, 4, 0, 4), Polygon(4, 2, 6, 2, 6, 4, 4, 4))), BoundaryGeometry)
+        Assert.Equal(1, merged.Holes.Count)
+        Dim hole = DirectCast(merged.Holes(1), PolygonGeometry)
+        Assert.Equal({0.0, 0, 0, 6, 6, 0, 6, 6}, Corners(DirectCast(merged.Exterior, PolygonGeometry), 0, 6))
+        Assert.Equal({2.0, 2, 2, 4, 4, 2, 4, 4}, Corners(hole, 2, 4))
+    End Sub
+
+    ''' <summary>The distinct vertices whose X and Y are both min or max, sorted.</summary>
+    Private Shared Function Corners(area As PolygonGeometry, min As Double, max As Double) As Double()
+        Return area.Points.Cast(Of point)().Where(Function(p) {min, max}.Contains(p.X) AndAlso {min, max}.Contains(p.Y)).
+            Select(Function(p) Tuple.Create(p.X, p.Y)).Distinct().OrderBy(Function(t) t).SelectMany(Function(t) {t.Item1, t.Item2}).ToArray()
+    End Function
+
+    <Fact>
     Public Sub MergeOfNothingGivesNothingAndWithoutAHostAMessage()
         Assert.Null(geomath_MergeObjects(Group()))
         gobjGeoApp = Nothing

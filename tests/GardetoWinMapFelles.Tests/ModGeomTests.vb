@@ -59,9 +59,13 @@ Public Class ModGeomTests
     End Sub
 
     <Fact>
-    Public Sub RepresentativePointOfAnAreaAndOfALine()
+    Public Sub RepresentativePointOfAnAreaALineAndAPoint()
         Assert.Equal({2.0, 2}, Coord(modGeom.GetRepresentationPoint(Polygon(0, 0, 4, 0, 4, 4, 0, 4), View)))
         Assert.Equal({3.0, 0}, Coord(modGeom.GetRepresentationPoint(Polyline(0, 0, 4, 0, 4, 2), View)))
+        Dim raised = Spot(3, -4)
+        raised.Origin.Z = 5
+        Dim centre = modGeom.GetRepresentationPoint(raised, View, bIgnoreZ:=False)
+        Assert.Equal({3.0, -4, 5}, {centre.X, centre.Y, centre.Z})
     End Sub
 
     <Fact>
