@@ -773,7 +773,7 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                                                    ByRef objProjPoint As Intergraph.GeoMedia.PBasic.point) As Integer
 
         ' Tracks the closest projection over all parts. Result 0 means the best projection lies
-        ' inside a segment, or, for an arc, that the line from it to the arc origin meets the arc.
+        ' inside a segment, or, for an arc, that the line from the arc origin through it meets the arc.
         ' Result 1 means an endpoint candidate, which is kept only while no 0 result exists.
         Dim objCompositeGeom As Intergraph.GeoMedia.PBasic.CompositePolylineGeometry = Nothing
         Dim dDist As Double
@@ -866,9 +866,13 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                     If dDist < dCurDist Then
                         'objProjPoint is closer the objTheProjPoint
                         Dim objInterRes As Intergraph.GeoMedia.PBasic.Points = NOCreateComObject("GeoMedia.Points")
-                        ' The segment from the projected point to the origin is tested against
-                        ' this arc part. One or two hits count as the projection lying on the arc.
-                        If geomath_IntersectSegmentAndPolyline(objTheProjPoint, objTheCenter, objGeom, False, objInterRes) = 1 Then
+                        ' The segment from the origin out through the projected point to twice the
+                        ' radius is tested against this arc part. It meets the circle only at the
+                        ' projected point, so one or two hits count as the projection lying on the arc.
+                        Dim objTheFarPoint As Intergraph.GeoMedia.PBasic.point = NOCreateComObject("GeoMedia.Point")
+                        objTheFarPoint.X = 2 * objTheProjPoint.X - objTheCenter.X
+                        objTheFarPoint.Y = 2 * objTheProjPoint.Y - objTheCenter.Y
+                        If geomath_IntersectSegmentAndPolyline(objTheFarPoint, objTheCenter, objGeom, False, objInterRes) = 1 Then
                             'Projection point on an object means that the
                             'projected point has a zero distance from the polyline
                             'if objProjPoint is on the objGeom then uncertainty = 0
@@ -876,7 +880,7 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                             dCurDist = dDist
                             objProjPoint.X = objTheProjPoint.X
                             objProjPoint.Y = objTheProjPoint.Y
-                        ElseIf geomath_IntersectSegmentAndPolyline(objTheProjPoint, objTheCenter, objGeom, False, objInterRes) = 2 Then
+                        ElseIf geomath_IntersectSegmentAndPolyline(objTheFarPoint, objTheCenter, objGeom, False, objInterRes) = 2 Then
                             geomath_ProjectPointOnPolyline = 0
                             dCurDist = dDist
                             objProjPoint.X = objTheProjPoint.X
@@ -889,6 +893,7 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                         End If
                         NOReleaseComObject(objInterRes)
                         objInterRes = Nothing
+                        NOReleaseComObject(objTheFarPoint)
                     End If
                     NOReleaseComObject(objTheProjPoint)
                     objTheProjPoint = Nothing
@@ -1214,10 +1219,10 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                     Next
                 Else
                     ' Step Count-1 visits only the first and last vertex: for 5 points iFor is 1
-                    ' and 5, and for 2 points it is 1 and 2.
-                    For iFor = 1 To points1.Count Step points1.Count - 1
+                    ' and 5, and for 2 points it is 1 and 2. A single point is visited once.
+                    For iFor = 1 To points1.Count Step Math.Max(points1.Count - 1, 1)
                         point3 = points1.Item(iFor)
-                        For jFor = 1 To points2.Count Step points2.Count - 1
+                        For jFor = 1 To points2.Count Step Math.Max(points2.Count - 1, 1)
                             point4 = points2.Item(jFor)
                             dist2 = geomath_PointDistance(point3, point4)
                             If dist2 < newMinDist And newMinDist > -1 Then
@@ -1320,6 +1325,9 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                     End With
                     'Har fått ny huskeregel for å finne punkt på buelengde
                     dAngle = (dAngleBegin + dAngleEnd) / 2
+                    ' Directions more than PI apart straddle the jump in geomath_atan2's range, so
+                    ' their plain mean points away from the arc and is turned back.
+                    If Math.Abs(dAngleBegin - dAngleEnd) > geomath.PI Then dAngle = dAngle + geomath.PI
 
                     ' Left is taken as outward from the origin and right as inward, whichever way
                     ' the arc runs. With radius 10 and dDist 2 the point lies 12 or 8 from the
@@ -1733,7 +1741,8 @@ geomath_ProjectTwoPointsOnPolygon_err:
 
 
 geomath_FindNearestPoint_exit:
-        NOReleaseComObject(geomCollection)
+        ' A plain objPoly is the caller's own geometry, so only a composite's part is released.
+        If Not geomCollection Is objPoly Then NOReleaseComObject(geomCollection)
         NOReleaseComObject(geomath)
         geomath_FindNearestPoint = nearestPoint
 
@@ -2166,8 +2175,10 @@ geomath_ReorderPolygonGeometry_err:
         End Try
     End Sub
     Private Function IsSegmentOnArc(ByVal objArc As Intergraph.GeoMedia.PBasic.ArcGeometry, ByVal startP As Intergraph.GeoMedia.PBasic.point, ByVal endP As Intergraph.GeoMedia.PBasic.point, ByVal iPointX As Double, ByVal ipointY As Double) As Boolean
-        ' True when the segment crosses the arc after StrokeGeometry has turned the arc into line
-        ' pieces. The answer is only as fine as that stroking. Any exception gives False.
+        ' True when the hit (iPointX, ipointY) on the arc's circle lies on the arc: the segment from
+        ' the arc origin out through the hit to twice its distance crosses the arc after
+        ' StrokeGeometry has turned the arc into line pieces. The answer is only as fine as that
+        ' stroking. Any exception gives False.
         IsSegmentOnArc = False
 
 
@@ -2185,11 +2196,11 @@ geomath_ReorderPolygonGeometry_err:
             objTempLine = NOCreateComObject("GeoMedia.LineGeometry")
 
 
-            objTempLine.Start.X = startP.X
-            objTempLine.Start.Y = startP.Y
+            objTempLine.Start.X = objArc.Origin.X
+            objTempLine.Start.Y = objArc.Origin.Y
 
-            objTempLine.End.X = endP.X
-            objTempLine.End.Y = endP.Y
+            objTempLine.End.X = 2 * iPointX - objArc.Origin.X
+            objTempLine.End.Y = 2 * ipointY - objArc.Origin.Y
 
             Dim objPoints As Intergraph.GeoMedia.PBasic.Points
             objPoints = NOCreateComObject("GeoMedia.Points")

@@ -207,7 +207,9 @@ Public Class SelectObjectGM
             ' Stop the timer.
             m_tmrNotMoved.Enabled = False
 
-        Catch ex As System.ApplicationException
+        Catch ex As System.Exception
+            ' The timer is stopped before the message, so a failing tick is not repeated.
+            m_tmrNotMoved.Enabled = False
             MsgBox(ex.Message & vbLf & ex.StackTrace, MsgBoxStyle.OkOnly, "SelectObjectGM.OnTimerEvent")
         Finally
         End Try

@@ -193,8 +193,9 @@ L0:
         NOReleaseComObject(objHigh)
         NOReleaseComObject(objGeomStore)
         NOReleaseComObject(objRange)
-        NOReleaseComObject(objRS2)
-        NOReleaseComObject(objMapView)
+        ' The recordset and map view passed in are the caller's, so only a transformed recordset is released.
+        If Not objRS2 Is objRS Then NOReleaseComObject(objRS2)
+        objMapView = Nothing
         Exit Sub
 
 L1:

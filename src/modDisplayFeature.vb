@@ -199,8 +199,8 @@ Public Module modDisplayFeature
                 For Each objLegGroup In objLegend.GroupEntries
                     bAppend = False
                     If UCase(objLegGroup.Name) = UCase(sLegendGroupName) Then
-                        'remove the reference from the group entries (top-level)
-                        objLegend.GroupEntries.Remove(1)
+                        'remove the reference from the group entries (top-level), at the position it was appended
+                        objLegend.GroupEntries.Remove(If(bReplaceLegendEntry AndAlso iIndex > 0, Math.Min(iIndex, objLegend.LegendEntries.Count), 1))
                         'add it to the group entries (inside)
                         objLegGroup.GroupEntries.Append(objLegendEntry, 1)
                         bAppend = True

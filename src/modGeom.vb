@@ -193,9 +193,9 @@ Module modGeom
                         If Not colFunctionalAttributes Is Nothing Then
                             For Each obj In colFunctionalAttributes
                                 If (bOnPolygonReturnsInside) Then
-                                    IsPointInPolygon = (pGeoMathService.PointInPolygon(pt, GetPoints(obj, bStrokeArcs)) < 0)
-                                Else
                                     IsPointInPolygon = Not (pGeoMathService.PointInPolygon(pt, GetPoints(obj, bStrokeArcs)) = 1)
+                                Else
+                                    IsPointInPolygon = (pGeoMathService.PointInPolygon(pt, GetPoints(obj, bStrokeArcs)) < 0)
                                 End If
                                 ' One hole that contains the point makes the result False.
                                 If Not IsPointInPolygon Then

@@ -595,6 +595,8 @@ PROC_ERR:
             If Status = 1 Then Exit For
         Next i
         IntersectSegmentLinearGeometry = pntSec
+        ' Cleared so that the release below does not reach the point being returned.
+        pntSec = Nothing
 
         NOReleaseComObject(Segment)
         NOReleaseComObject(pnts)
@@ -1042,9 +1044,9 @@ PROC_EXIT:
 PROC_EXIT:
         strMsg = " 11"
         NOReleaseComObject(Project)
-        NOReleaseComObject(GetSegment)
         Exit Function
 PROC_ERR:
+        NOReleaseComObject(GetSegment)
         MsgBox(Err.Description & strMsg, MsgBoxStyle.OkOnly, "NISContaineTekOk.modGeometry.GetSegment")
         Resume PROC_EXIT
     End Function
@@ -1348,6 +1350,8 @@ PROC_ERR:
         fTopo.ClearAll()
         objGeoService.StorageToGeometry(varBlob, bError)
         varResult = bError
+        ' Cleared so that the release below does not reach the geometry being returned.
+        bError = Nothing
 
 ' After an error varResult stays Nothing, and that is what the caller receives.
 PROC_EXIT:

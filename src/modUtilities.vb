@@ -67,7 +67,8 @@ Public Module modUtilities
 CleanUp:
         NOReleaseComObject(objTP)
 
-        NOReleaseComObject(objCsmgr1)
+        ' The manager is the caller's, so it is only let go here, not released.
+        objCsmgr1 = Nothing
         Exit Function
 ErrorHandler:
         ' On error the message is shown and cleanup still runs. The function then returns Nothing,

@@ -110,6 +110,9 @@ Public Class GeometryMathTests
         Assert.Equal({1.0, 0, 5}, {kind, i1.X, i1.Y})
         NOISSegmentIntersectArc(Pt(-10, -4), Pt(10, -4), major, i1, i2, kind)
         Assert.Equal(0, kind)
+        ' The line crosses the quarter arc's circle at (3, 4) on the arc and at (-3, 4) off it.
+        NOISSegmentIntersectArc(Pt(-10, 4), Pt(10, 4), Arc(), i1, i2, kind)
+        Assert.Equal({1.0, 3, 4}, {kind, i1.X, i1.Y})
     End Sub
 
     <Fact>
@@ -139,7 +142,7 @@ Public Class GeometryMathTests
         Assert.Equal({10.0, 0}, Coord(projected))
         Assert.Equal(0, geomath_ProjectPointOnPolyline(Chain(Line(0, 0, 10, 0), Polyline(10, 0, 10, 10)), Pt(12, 3), projected))
         Assert.Equal({10.0, 3}, Coord(projected))
-        geomath_ProjectPointOnPolyline(Arc(), Pt(6, 8), projected)
+        Assert.Equal(0, geomath_ProjectPointOnPolyline(Chain(Arc(), Line(20, 0, 20, 20)), Pt(6, 8), projected))
         Assert.Equal({3.0, 4}, Coord(projected))
         Assert.Equal({-1, -2, -3}, {geomath_ProjectPointOnPolyline(Nothing, Pt(0, 0), projected), geomath_ProjectPointOnPolyline(Line(0, 0, 1, 0), Nothing, projected),
             geomath_ProjectPointOnPolyline(Polyline(0, 0), Pt(0, 0), projected)})
@@ -172,6 +175,7 @@ Public Class GeometryMathTests
         Assert.Equal({5.0, 0, 4, 1}, {x1, y1, x2, y2})
         Assert.Equal(Math.Sqrt(17), geomath_MinPointDistanceGeo(Polyline(0, 0, 5, 0, 10, 0), Polyline(4, 1, 20, 1), True, x1, y1, x2, y2), 9)
         Assert.Equal({0.0, 0, 4, 1}, {x1, y1, x2, y2})
+        Assert.Equal(5.0, geomath_MinPointDistanceGeo(Polyline(0, 0), Polyline(3, 4, 20, 1), True, x1, y1, x2, y2), 9)
         Assert.Equal(-1, geomath_MinPointDistanceGeo(Line(0, 0, 1, 0), Polyline(4, 1, 20, 1), False, x1, y1, x2, y2))
     End Sub
 
@@ -202,6 +206,8 @@ Public Class GeometryMathTests
         Assert.Equal({4.949747, 4.949747}, Coord(p))
         geomath_GetHelperPoint90(Arc(), 2, False, p)
         Assert.Equal({2.12132, 2.12132}, Coord(p))
+        geomath_GetHelperPoint90(Arc(0, 0, 5, 3, -4, -3, -4), 2, True, p)
+        Assert.Equal({0.0, -7}, Coord(p))
         Assert.Equal({-1, -2, -3}, {geomath_GetHelperPoint90(Nothing, 2, True, p), geomath_GetHelperPoint90(Polygon(0, 0, 1, 1), 2, True, p),
             geomath_GetHelperPoint90(Chain(Chain(Line(0, 0, 1, 1))), 2, True, p)})
         Assert.Equal({0.707107, 0.707107}, Coord(geomath_GetArcMidpoint(Pt(1, 0), Pt(0, 1), 1)))

@@ -64,6 +64,12 @@ Public Class LegendTests
         Assert.Same(Entries(2), modDisplayFeature.GetRSLegendEntry(View, "Key", "B"))
         Assert.Null(modDisplayFeature.GetRSLegendEntry(View, "key", "B"))
         Assert.Null(modDisplayFeature.GetRSLegendEntry(View, "Key", "D"))
+        ' Replaced into a group, the layer leaves the top of the tree from its own place.
+        modDisplayFeature.CreateLegendGroup(View, "Roads group", "G")
+        modDisplayFeature.DisplayGRecordset(View, Open("Roads"), "B", sCustomPropertySet:="Key", bReplaceLegendEntry:=True, sLegendGroupName:="G")
+        Dim tree = View.Legend.GroupEntries.Cast(Of LegendEntry)()
+        Assert.Equal({"C", "A", "Roads group"}, tree.Select(Function(e) CStr(e.PropertySet("Title").Value)))
+        Assert.Same(Entries(2), tree.Last().GroupEntries(1))
     End Sub
 
     <Fact>

@@ -91,11 +91,17 @@ Public Class MapTests
         Assert.True(timer.Enabled)
         View.RaiseMouseMove(300, 300)
         Assert.Equal(0, located.Count)
+        ' A tick that fails is reported once and stops the timer.
+        App.ActiveWindow = Nothing
+        Using box As New MessageBoxCloser()
+            hover.GetType().GetMethod("OnTimerEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(hover, {timer, EventArgs.Empty})
+            Assert.Single(box.Texts)
+        End Using
+        Assert.False(timer.Enabled)
         hover.Dispose()
         Assert.True(hover.IgnoreMouseEvents)
         View.RaiseMouseMove(5, 5)
         hover.Dispose()
-        App.ActiveWindow = Nothing
         Assert.ThrowsAny(Of Exception)(Function() New SelectObjectGM())
     End Sub
 

@@ -29,7 +29,7 @@ Public Class ModGeomTests
     <Fact>
     Public Sub PointInAreaCountsHolesAndEdges()
         Dim area = Holed()
-        Assert.Equal({True, False, False, True, False, False, True},
+        Assert.Equal({True, False, False, True, False, True, False},
                      {modGeom.IsPointInPolygon(area, Pt(2, 2)), modGeom.IsPointInPolygon(area, Pt(5, 5)), modGeom.IsPointInPolygon(area, Pt(12, 5)),
                       modGeom.IsPointInPolygon(area, Pt(0, 5)), modGeom.IsPointInPolygon(area, Pt(0, 5), False),
                       modGeom.IsPointInPolygon(area, Pt(4, 5)), modGeom.IsPointInPolygon(area, Pt(4, 5), False)})
