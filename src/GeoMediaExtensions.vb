@@ -883,7 +883,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
             If geometryfieldname = "" Then
                 geometryfieldname = PrimaryGeometryFieldName(rs)
             End If
-            If IsDBNull(fs(geometryfieldname)) Then
+            If IsDBNull(fs(geometryfieldname).Value) Then
                 Return Nothing
             Else
 
@@ -1226,6 +1226,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Finally
             NOReleaseComObject(gf)
             NOReleaseComObject(fs)
+            NOReleaseComObject(gss)
         End Try
     End Sub
 #End Region
@@ -1380,6 +1381,8 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Next
         NOReleaseComObject(sf)
         NOReleaseComObject(gf)
+        NOReleaseComObject(sfs)
+        NOReleaseComObject(fs)
     End Sub
     ''' <summary>
     ''' Returns the source table of the first field. When there are no fields, or that lookup fails

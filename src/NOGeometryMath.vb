@@ -341,7 +341,7 @@ Public Module NoGeometryMath
                 End If
 
 
-                objTheAdvGeoMath = NOCreateComObject("GeoMedia.AdvGeoMathService")
+                If objTheAdvGeoMath Is Nothing Then objTheAdvGeoMath = NOCreateComObject("GeoMedia.AdvGeoMathService")
 
 
                 'Intersecting the geometry types
@@ -563,6 +563,7 @@ Public Module NoGeometryMath
                     Next
                 End If
 
+                NOReleaseComObject(objTheAdvGeoMath)
                 If Not (TypeOf objPoly Is Intergraph.GeoMedia.PBasic.CompositePolylineGeometry) Then Exit Do
                 lThePolySearch += 1
             Loop While lThePolySearch <= objCompositeGeom.Count
@@ -666,7 +667,7 @@ Public Function geomath_IntersectSegmentAndPolyline(ByRef objStart As Intergraph
                 'Intersecting the geometry types
                 sTxt = "Case test"
 
-                objTheAdvGeoMath = NOCreateComObject("GeoMedia.AdvGeoMathService")
+                If objTheAdvGeoMath Is Nothing Then objTheAdvGeoMath = NOCreateComObject("GeoMedia.AdvGeoMathService")
 
                 If TypeOf objGeom Is Intergraph.GeoMedia.PBasic.ArcGeometry Then
 

@@ -212,10 +212,11 @@ Public Module StringUtilities
                             ExprCh = (Mid(sExpr, i, 1) = "^")
                             If ExprCh Then i = i + 1
                             While i <> LastMatch
-                                If Mid(sExpr, i + 1, 1) = "-" Then
+                                ' A dash right before the ] is a plain character, and a descending range adds nothing.
+                                If Mid(sExpr, i + 1, 1) = "-" And i + 2 < LastMatch Then
                                     StartCh = Asc(Mid(sExpr, i, 1))
                                     LastCh = Asc(Mid(sExpr, i + 2, 1))
-                                    TokCh = TokCh & Mid(m_sCharSet, StartCh, LastCh - StartCh + 1)
+                                    TokCh = TokCh & Mid(m_sCharSet, StartCh, Math.Max(LastCh - StartCh + 1, 0))
                                     i = i + 2
                                 Else
                                     TokCh = TokCh & Mid(sExpr, i, 1)

@@ -146,6 +146,8 @@ Imports Intergraph.GeoMedia.MapviewLib
         ' Only the record the output is positioned on is marked, so a filter that matches several
         ' rows marks just one of them.
         RS_MarkCurrent(objRS)
+        NOReleaseComObject(objRS)
+        NOReleaseComObject(OP)
         ' GeometryCount counts every geometry the edit service holds, not just the one added here.
         ' With three marks already shown and one more added, 4 is returned. If nothing could be
         ' marked, the previous count comes back.
@@ -171,7 +173,7 @@ Imports Intergraph.GeoMedia.MapviewLib
         Dim objERS As GRecordset = TransformRS(mobjGeomEditService.MapView, objRS, strGeomField)
 
         With objERS
-            If .EOF And .BOF Then Exit Sub
+            If .EOF And .BOF Then GoTo L0
 
             On Error GoTo L0
 
@@ -230,6 +232,7 @@ L2:
             NOFinalReleaseComObject(objGeom)
             objGeom = Nothing
             objLib = Nothing
+            If Not objERS Is objRS Then NOFinalReleaseComObject(objERS)
             objERS = Nothing
         End Try
 
@@ -545,7 +548,10 @@ L0:
                 Return False
             ElseIf TypeOf objGeom Is PBasic.RectangleGeometry Then
                 mobjGeomEditService.AppendGeometry(objGeom, mobjAreaStyle)
-                Return False
+                Sleep(lTimeOut)
+                mobjGeomEditService.RemoveGeometry(objGeom)
+                Sleep(lTimeOut)
+                mobjGeomEditService.AppendGeometry(objGeom, mobjAreaStyle)
             ElseIf TypeOf objGeom Is PBasic.TextPointGeometry Then
                 MsgBox("TextPointGeometry kan ikke merkes")
                 Return False
@@ -555,6 +561,7 @@ L0:
             End If
         Catch ex As Exception
             MsgBox("Feil ved blinking av geometri" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation, "Blinking av geometri")
+            Return False
         Finally
         End Try
     End Function

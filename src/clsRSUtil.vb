@@ -159,7 +159,7 @@ L1:
         End If
 
         If objRS2.BOF And objRS2.EOF Then
-            Exit Sub
+            GoTo L0
         End If
 
         objRS2.MoveFirst()

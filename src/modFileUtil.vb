@@ -21,6 +21,7 @@ Public Module modFileUtil
                 If Not dirpath Is Nothing Then
                     defPath = dirpath & "\GMSOSI\DEF"
                 End If
+                RegKey.Close()
             End If
         Catch ex As Exception
             MsgBox(ex.Message & vbLf & ex.StackTrace, MsgBoxStyle.OkOnly, "modFileUtil.GetDefPath")

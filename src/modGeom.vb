@@ -125,7 +125,7 @@ Module modGeom
                 modUtilGM.NOFinalReleaseComObject(fields)
                 fields = Nothing
                 modUtilGM.NOFinalReleaseComObject(objRepresentationPoint)
-                CenterPointPipe = Nothing
+                objRepresentationPoint = Nothing
                 modUtilGM.NOFinalReleaseComObject(recordset)
                 recordset = Nothing
                 modUtilGM.NOFinalReleaseComObject(notRecordset)

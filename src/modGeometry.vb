@@ -488,7 +488,7 @@ PROC_ERR:
         ProjectPointToLinearGeometry = Nothing
         If Geometry Is Nothing Then Exit Function
 
-        Point = LocalPoint(Point)
+        Point = MakePoint(Point.X, Point.Y, Point.Z)
 
         pnts = GetPoints(Geometry)
         strMsg = " 1 "
@@ -504,8 +504,7 @@ PROC_ERR:
             strMsg = " 2 "
             pntTemp = CType(Project.ProjectPointToSegment(pntP1, pntP2, Point), point)
             ' Copying the projection's Z into Point makes the distance below depend only on X and
-            ' Y. When mbDebug is False, LocalPoint hands back the caller's own object, so this
-            ' also changes Z on the caller's point.
+            ' Y. Point is a copy, so Z on the caller's point stays.
             Point.Z = pntTemp.Z
             Distance = SegmentLength(Point, pntTemp)
             strMsg = " 3 "

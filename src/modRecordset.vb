@@ -1278,8 +1278,8 @@ errHandlerOut:
                       "modDisplayFeature.GetQueryRecordsetFeatures")
         Finally
             If Not objQuery Is Nothing Then
-                objQuery = Nothing
                 NOFinalReleaseComObject(objQuery)
+                objQuery = Nothing
             End If
             If Not objQueries Is Nothing Then
                 NOReleaseComObject(objQueries)
@@ -1413,8 +1413,8 @@ errHandlerOut:
                    "modRecordset.FindQureyRecordset")
         Finally
             If Not objQuery Is Nothing Then
-                objQuery = Nothing
                 NOFinalReleaseComObject(objQuery)
+                objQuery = Nothing
             End If
             If Not objRS Is Nothing Then
                 ' On the creation path, objRS is the temporary recordset from CreateRecordset. The
@@ -1524,7 +1524,7 @@ errHandlerOut:
         '*******************************************************************************
         On Error GoTo errHandlerOut
         sTmp = "findQueryRS " & strFeatureName
-        FindQueryRS = objQuery.Recordset
+        If bFound Then FindQueryRS = objQuery.Recordset
         '*******************************************************************************
 errHandler:
         '*******************************************************************************

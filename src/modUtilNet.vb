@@ -372,6 +372,7 @@ ErrorHandler:
             Dim keyToDelete As Microsoft.Win32.RegistryKey = finishKey.OpenSubKey(subKey)
 
             If keyToDelete IsNot Nothing Then
+                keyToDelete.Close()
                 My.Computer.Registry.CurrentUser.DeleteSubKeyTree(subKey)
             End If
             b = True

@@ -99,21 +99,24 @@ ErrorHandler:
             FieldName = GetGeometryFieldNameFromTable(Conn, TableName)
         End If
 
-        ' There is no error handler in this method. A failure in any call below reaches the caller
-        ' and skips the releases at the end.
-        sGUID = Conn.Database.GTableDefs.Item(TableName).GFields.Item(FieldName).CoordSystemGUID
-        objGeoXformSvc = NOCreateObject("GeoMedia.ServerTransService")
-        ' The path from the manager's coordinate system to the field's server coordinate system
-        ' comes back through altServerPath.
-        objGeoXformSvc.CreateSimpleTransFromCSMtoServer(CoordSysMgr, sGUID, Conn.Database, altServerPath)
-        ' Geometry is passed ByRef, so the caller's variable holds the server-side result.
-        objGeoXformSvc.TransformGeometry(Geometry, altServerPath, Intergraph.GeoMedia.PClient.TransformDirectionConstants.gmtdToServer)
-        'geometry of current recodset and its serverTransService canot be used after
-        NOReleaseComObject(altServerPath)
-        altServerPath = Nothing
+        ' Errors are not caught in this method. A failure in any call below reaches the caller
+        ' after the releases in Finally.
+        Try
+            sGUID = Conn.Database.GTableDefs.Item(TableName).GFields.Item(FieldName).CoordSystemGUID
+            objGeoXformSvc = NOCreateObject("GeoMedia.ServerTransService")
+            ' The path from the manager's coordinate system to the field's server coordinate system
+            ' comes back through altServerPath.
+            objGeoXformSvc.CreateSimpleTransFromCSMtoServer(CoordSysMgr, sGUID, Conn.Database, altServerPath)
+            ' Geometry is passed ByRef, so the caller's variable holds the server-side result.
+            objGeoXformSvc.TransformGeometry(Geometry, altServerPath, Intergraph.GeoMedia.PClient.TransformDirectionConstants.gmtdToServer)
+            'geometry of current recodset and its serverTransService canot be used after
+        Finally
+            NOReleaseComObject(altServerPath)
+            altServerPath = Nothing
 
-        NOReleaseComObject(objGeoXformSvc)
-        objGeoXformSvc = Nothing
+            NOReleaseComObject(objGeoXformSvc)
+            objGeoXformSvc = Nothing
+        End Try
     End Sub
     Public Sub TransformGeometryFromServerToServer( _
           ByRef Geometry As Object, _

@@ -122,7 +122,7 @@ Public Class RecordsetTests
         Assert.False(modRecordset.QueryExists(Conn, "Roads"))
         Using box As New MessageBoxCloser()
             Assert.Null(modRecordset.FindQueryRS(Conn, "Roads"))
-            Assert.Single(box.Texts)
+            Assert.Empty(box.Texts)
         End Using
     End Sub
 End Class
