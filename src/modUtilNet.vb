@@ -193,10 +193,10 @@ ErrorHandler:
         Try
             Dim hwd As Integer = 0
             If bConsiderMDIParent Then
-                ' 5 is GW_CHILD, the first child window of the parent. Positioning uses that
+                ' GW_CHILD gives the first child window of the parent. Positioning uses that
                 ' child only when its class is MDIClient, so dialogs are placed over the MDI
                 ' client area instead of the whole parent.
-                hwd = Win32API.GetWindow(hWndParent, 5)
+                hwd = Win32API.GetWindow(hWndParent, Win32API.GW_CHILD)
                 If hwd > 0 Then
                     'we've got something other than the parent window
                     'thus, it is an mdi form
