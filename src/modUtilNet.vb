@@ -201,8 +201,8 @@ ErrorHandler:
                     'we've got something other than the parent window
                     'thus, it is an mdi form
                     Dim buff As New StringBuilder(255)
-                    Dim res_ As Integer = Win32API.GetClassName(hwd, buff, 255)
-                    If res_ > 0 Then
+                    Dim iClassNameLen As Integer = Win32API.GetClassName(hwd, buff, 255)
+                    If iClassNameLen > 0 Then
                         ' The class name comparison ignores case.
                         If UCase(buff.ToString()) <> UCase("MDIClient") Then
                             hwd = hWndParent
@@ -287,11 +287,11 @@ ErrorHandler:
     Public Function StripUsernameOffFeature(ByVal sFeatName As String) As String
         ' Only the first "." splits the name. "OWNER.ROADS" gives "ROADS", "A.B.C" gives
         ' "B.C", and a name without a dot comes back unchanged.
-        Dim T As Integer = InStr(1, sFeatName, ".", CompareMethod.Text)
+        Dim iDotPos As Integer = InStr(1, sFeatName, ".", CompareMethod.Text)
         Dim aStr As String
-        If T > 0 Then
-            Dim S As String = Strings.Left(sFeatName, T - 1)
-            aStr = Mid(sFeatName, Len(S) + 2)
+        If iDotPos > 0 Then
+            Dim sOwner As String = Strings.Left(sFeatName, iDotPos - 1)
+            aStr = Mid(sFeatName, Len(sOwner) + 2)
         Else
             aStr = sFeatName
         End If
@@ -365,11 +365,11 @@ ErrorHandler:
     Public Function DeleteSubKeyTree(ByVal subKey As String) As Boolean
         Dim b As Boolean = False
         Try
-            Dim finishKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
+            Dim currentUserKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
 
             ' The key is opened first so that a missing key is skipped. DeleteSubKeyTree would
             ' throw if it were called on a missing key.
-            Dim keyToDelete As Microsoft.Win32.RegistryKey = finishKey.OpenSubKey(subKey)
+            Dim keyToDelete As Microsoft.Win32.RegistryKey = currentUserKey.OpenSubKey(subKey)
 
             If keyToDelete IsNot Nothing Then
                 keyToDelete.Close()
