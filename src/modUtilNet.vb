@@ -300,11 +300,10 @@ ErrorHandler:
 
     Public Function GetOraOwnerFromFeature(ByVal sFeatName As String) As String
         Dim sOraOwner As String = ""
-        Dim W As String = "."
 
         ' Returns the text before the position StrChr reports for ".", or an empty string when
         ' it reports none.
-        If StringUtilities.StrChr(sFeatName, W) > 0 Then
+        If StringUtilities.StrChr(sFeatName, ".") > 0 Then
             sOraOwner = Strings.Left(sFeatName, StringUtilities.StrChr(sFeatName, ".") - 1)
         Else
             sOraOwner = ""
