@@ -11,13 +11,13 @@ Public Class clsRSUtil
     ''' </summary>
     Public Function GetGeometryFieldName(ByVal objRS As GRecordset) As String
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
 
         Dim objGfld As GField = Nothing
         Dim strFieldname As String = Nothing
         Dim objEPS As ExtendedPropertySet = Nothing
 
-        ' This replaces the GoTo L1 handler, so from here on errors are skipped. A failed property
+        ' This replaces the GoTo ErrorHandler handler, so from here on errors are skipped. A failed property
         ' lookup just leaves the name empty and leads to the field scan below.
         On Error Resume Next
         If objRS IsNot Nothing Then
@@ -37,32 +37,32 @@ Public Class clsRSUtil
 
         GetGeometryFieldName = strFieldname
 
-L0:
+CleanUp:
         NOReleaseComObject(objGfld)
         NOReleaseComObject(objEPS)
         Exit Function
 
-L1:
+ErrorHandler:
         MsgBox(Err.Description, , "NISPlanExportImport.clsRSUtil.GetGeometryFieldName")
 
-        GoTo L0
+        GoTo CleanUp
 
     End Function
 
     Public Function GetGeometryName(ByVal objRS As GRecordset, Optional ByRef iSubType As Integer = -1) As String
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         Dim strFieldname As String
         Dim objGfld As GField
         Dim objEPS As ExtendedPropertySet
 
-        ' Resume Next covers only the property read below. An error anywhere else jumps to L1,
+        ' Resume Next covers only the property read below. An error anywhere else jumps to ErrorHandler,
         ' shows a message box and returns an empty result.
         objEPS = objRS.GetExtension("ExtendedPropertySet")
 
         On Error Resume Next
         strFieldname = objEPS.GetValue("PrimaryGeometryFieldName")
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         If strFieldname = "" Then
             For Each objGfld In objRS.GFields
                 If objGfld.Type = FieldTypeConstants.gdbSpatial Or objGfld.Type = FieldTypeConstants.gdbGraphic Then
@@ -80,13 +80,13 @@ L1:
 
         GetGeometryName = strFieldname
 
-L0:
+CleanUp:
         NOReleaseComObject(objEPS)
         Exit Function
 
-L1:
+ErrorHandler:
         MsgBox(Err.Description, , "GetGeometryName")
-        GoTo L0
+        GoTo CleanUp
     End Function
 
     ''' <summary>
@@ -102,7 +102,7 @@ L1:
                         ByRef Z2 As Double, _
                         Optional ByVal objMapView As GMMapView = Nothing)
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
 
         Dim objGeom As Object = Nothing
         Dim objLow As point
@@ -123,10 +123,10 @@ L1:
         ' A Nothing recordset and an empty recordset both leave the range unset.
         If objRS Is Nothing Then
             ' -- Beslutning: Vi skal returnere en null og returnerer.
-            GoTo L0
+            GoTo CleanUp
         ElseIf objRS.EOF And objRS.BOF Then
             ' -- Et tomt recordset gir ingen treff.
-            GoTo L0
+            GoTo CleanUp
         End If
 
         ' - Lager et geometristorage serviceobjekt -
@@ -159,7 +159,7 @@ L1:
         End If
 
         If objRS2.BOF And objRS2.EOF Then
-            GoTo L0
+            GoTo CleanUp
         End If
 
         objRS2.MoveFirst()
@@ -185,7 +185,7 @@ L1:
         Y2 = objHigh.Y
         Z2 = objHigh.Z
 
-L0:
+CleanUp:
         NOReleaseComObject(objGeom)
         NOReleaseComObject(objPoint2)
         NOReleaseComObject(objPoint)
@@ -198,9 +198,9 @@ L0:
         objMapView = Nothing
         Exit Sub
 
-L1:
+ErrorHandler:
         MsgBox(Err.Description, , "clsRSUtil.GetRange")
-        GoTo L0
+        GoTo CleanUp
     End Sub
     ''' <summary>
     ''' Widens the low and high points so they enclose objPoint. Each axis is handled on its own.
