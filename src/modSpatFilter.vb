@@ -85,10 +85,8 @@ Module modSpatFilter
     Public Function TransFormGeomToServer2(CoordSystemsMgr As CoordSystemsMgr, _
             objGeomField As GField, _
             objGeomIn As Object) As Object
-        Dim Direction As TransformDirectionConstants
-        Direction = TransFormDirectionConstants.gmtdToServer
         TransFormGeomToServer2 = TransFormGeom(CoordSystemsMgr, _
-            objGeomField, objGeomIn, Direction)
+            objGeomField, objGeomIn, TransFormDirectionConstants.gmtdToServer)
     End Function
 
     'Trnsformerer geom Ut eller inn..
