@@ -666,7 +666,7 @@ errHandlerOut:
 
         CreateInMemoryRS = Nothing
 
-        Dim objGeoField As GField = CType(objCustPipe.CreateField(), GField)
+        Dim objGeoField As GField = objCustPipe.CreateField()
         With objGeoField
             ' Type takes a Short, so lType values above 32767 overflow and end in the error
             ' handler.
@@ -689,7 +689,7 @@ errHandlerOut:
         ' The attribute field is appended after the geometry field, so geometry is field 0 and the
         ' attribute is field 1.
         If strAttrFieldName <> "" Then
-            objAttrField = CType(objCustPipe.CreateField(), GField)
+            objAttrField = objCustPipe.CreateField()
             With objAttrField
                 .Type = CShort(lFType)
                 .Name = strAttrFieldName
