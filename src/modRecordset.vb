@@ -486,8 +486,7 @@ errHandler:
                 ' If the maximum is NULL, as on an empty table, the conversion fails and is
                 ' resumed, so 0 is returned. A fractional maximum is rounded to the nearest
                 ' integer, with halves going to even: 2.5 becomes 2 and 3.5 becomes 4.
-                Dim iTmp As Integer = objRS.GFields(0).Value
-                intLabel = iTmp
+                intLabel = objRS.GFields(0).Value
             End If
         End If
 errHandler:
@@ -1611,14 +1610,13 @@ errHandlerOut:
         ' filter pipe. Any other value returns Nothing.
         On Error GoTo errHandlerOut
         Dim bSpatialFilterConn As Boolean
-        Dim nOptionFilter As Short = nOption
         Dim objRS As GRecordset = Nothing
         Dim rsFilter As GRecordset = Nothing
         Dim objFilter As PDBPipe.AttributeFilterPipe = Nothing
         '***************************************
         GetRecordset = Nothing
         '***************************************
-        Select Case nOptionFilter
+        Select Case nOption
             Case EgSearchType.egAllFeatures
                 bSpatialFilterConn = True
                 CreateRecordset(objMapView, _
