@@ -28,7 +28,7 @@ Public Module NoGeometryMath
         Dim objTopoFactory As Intergraph.GeoMedia.Topology.TopoFactory = Nothing
         Dim lInputID As Integer
         Dim objTopoSystem As Intergraph.GeoMedia.Topology.TopoSystem = Nothing
-        Dim Obv As Object = Nothing
+        Dim vGeomBlob As Object = Nothing
         geomath_MergeObjects = Nothing
 
         Try
@@ -48,10 +48,10 @@ Public Module NoGeometryMath
                 ' Each geometry is bracketed as its own input feature.
                 objTopoFactory.BeginInputFeature()
 
-                ' Obv is reused as the blob buffer for every item and afterwards for the merged
+                ' vGeomBlob is reused as the blob buffer for every item and afterwards for the merged
                 ' result.
-                geoStorageService.GeometryToStorage(objGeoObjects.Item(i), Obv)
-                objTopoFactory.AddGeometryBlob(Obv)
+                geoStorageService.GeometryToStorage(objGeoObjects.Item(i), vGeomBlob)
+                objTopoFactory.AddGeometryBlob(vGeomBlob)
 
                 objTopoFactory.EndInputFeature()
             Next
@@ -66,11 +66,11 @@ Public Module NoGeometryMath
 
 
             'Gjør den sammentrukne flaten til en ubrudt polygon   
-            Obv = objTopoFactory.GetMergedGeometryBlob(dTolerance, iMaxBreaks, bSuccess, lOutputID)
+            vGeomBlob = objTopoFactory.GetMergedGeometryBlob(dTolerance, iMaxBreaks, bSuccess, lOutputID)
 
             ' objGeom gets whatever geometry type the merge produced, which is why the function
             ' returns Object.
-            geoStorageService.StorageToGeometry(Obv, objGeom)
+            geoStorageService.StorageToGeometry(vGeomBlob, objGeom)
 
             'Returnerer polygonen
             geomath_MergeObjects = objGeom
