@@ -1637,7 +1637,7 @@ geomath_ProjectTwoPointsOnPolygon_err:
         Dim lThePolySearch As Integer
         Dim lThePolyPartSearch As Integer
         Dim sTxt As String
-        Dim geomCollection As Object = Nothing
+        Dim objGeom As Object = Nothing
         Dim dist As Double
         Dim minDist As Double
         Dim geomComposite As Intergraph.GeoMedia.PBasic.CompositePolylineGeometry = Nothing
@@ -1658,17 +1658,17 @@ geomath_ProjectTwoPointsOnPolygon_err:
 
             If TypeOf objPoly Is Intergraph.GeoMedia.PBasic.CompositePolylineGeometry Then
                 geomComposite = DirectCast(objPoly, Intergraph.GeoMedia.PBasic.CompositePolylineGeometry)
-                geomCollection = geomComposite.Item(lThePolySearch)
+                objGeom = geomComposite.Item(lThePolySearch)
             Else
-                geomCollection = objPoly
+                objGeom = objPoly
             End If
 
             'Intersecting the geometry types
             sTxt = "Case test"
-            If TypeOf geomCollection Is Intergraph.GeoMedia.PBasic.ArcGeometry Then
+            If TypeOf objGeom Is Intergraph.GeoMedia.PBasic.ArcGeometry Then
 
                 Dim objTheArc As Intergraph.GeoMedia.PBasic.ArcGeometry = _
-                DirectCast(geomCollection, Intergraph.GeoMedia.PBasic.ArcGeometry)
+                DirectCast(objGeom, Intergraph.GeoMedia.PBasic.ArcGeometry)
 
                 sTxt = "Case ArcGeometry"
 
@@ -1687,10 +1687,10 @@ geomath_ProjectTwoPointsOnPolygon_err:
                 End If
 
 
-            ElseIf TypeOf geomCollection Is Intergraph.GeoMedia.PBasic.LineGeometry Then
+            ElseIf TypeOf objGeom Is Intergraph.GeoMedia.PBasic.LineGeometry Then
 
                 Dim objTheline As Intergraph.GeoMedia.PBasic.LineGeometry = _
-                    DirectCast(geomCollection, Intergraph.GeoMedia.PBasic.LineGeometry)
+                    DirectCast(objGeom, Intergraph.GeoMedia.PBasic.LineGeometry)
 
                 sTxt = "Case LineGeometry"
 
@@ -1709,10 +1709,10 @@ geomath_ProjectTwoPointsOnPolygon_err:
                 End If
 
 
-            ElseIf TypeOf geomCollection Is Intergraph.GeoMedia.PBasic.PolylineGeometry Then
+            ElseIf TypeOf objGeom Is Intergraph.GeoMedia.PBasic.PolylineGeometry Then
 
                 Dim objThePoly As Intergraph.GeoMedia.PBasic.PolylineGeometry = _
-                    DirectCast(geomCollection, Intergraph.GeoMedia.PBasic.PolylineGeometry)
+                    DirectCast(objGeom, Intergraph.GeoMedia.PBasic.PolylineGeometry)
 
                 sTxt = "Case PolylineGeometry"
 
@@ -1743,7 +1743,7 @@ geomath_ProjectTwoPointsOnPolygon_err:
 
 geomath_FindNearestPoint_exit:
         ' A plain objPoly is the caller's own geometry, so only a composite's part is released.
-        If Not geomCollection Is objPoly Then NOReleaseComObject(geomCollection)
+        If Not objGeom Is objPoly Then NOReleaseComObject(objGeom)
         NOReleaseComObject(geomath)
         geomath_FindNearestPoint = nearestPoint
 
