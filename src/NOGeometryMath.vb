@@ -2017,7 +2017,7 @@ geomath_ReorderPolygonGeometry_err:
 
     ''' <summary>
     ''' Intersects the segment with the full circle of the arc, then keeps each hit only if
-    ''' IsSegmentOnArc returns True. intersectionType is 0 for none, 1 for one point in intersect1,
+    ''' IsPointOnArc returns True. intersectionType is 0 for none, 1 for one point in intersect1,
     ''' and 2 for points in intersect1 and intersect2. The out points are created only when Nothing;
     ''' otherwise the caller's objects are overwritten.
     ''' </summary>
@@ -2117,13 +2117,13 @@ geomath_ReorderPolygonGeometry_err:
 
 
             If count > 0 Then
-                If IsSegmentOnArc(arc, segmentStart, segmentEnd, temp1.X, temp1.Y) Then
+                If IsPointOnArc(arc, segmentStart, segmentEnd, temp1.X, temp1.Y) Then
                     il1 = True
                 Else
                     il1 = False
                 End If
                 If count = 2 Then
-                    If IsSegmentOnArc(arc, segmentStart, segmentEnd, temp2.X, temp2.Y) Then
+                    If IsPointOnArc(arc, segmentStart, segmentEnd, temp2.X, temp2.Y) Then
                         il2 = True
                     Else
                         il2 = False
@@ -2175,12 +2175,12 @@ geomath_ReorderPolygonGeometry_err:
             MsgBox(ex.Message + vbLf + ex.StackTrace)
         End Try
     End Sub
-    Private Function IsSegmentOnArc(ByVal objArc As Intergraph.GeoMedia.PBasic.ArcGeometry, ByVal startP As Intergraph.GeoMedia.PBasic.point, ByVal endP As Intergraph.GeoMedia.PBasic.point, ByVal iPointX As Double, ByVal ipointY As Double) As Boolean
+    Private Function IsPointOnArc(ByVal objArc As Intergraph.GeoMedia.PBasic.ArcGeometry, ByVal startP As Intergraph.GeoMedia.PBasic.point, ByVal endP As Intergraph.GeoMedia.PBasic.point, ByVal iPointX As Double, ByVal ipointY As Double) As Boolean
         ' True when the hit (iPointX, ipointY) on the arc's circle lies on the arc: the segment from
         ' the arc origin out through the hit to twice its distance crosses the arc after
         ' StrokeGeometry has turned the arc into line pieces. The answer is only as fine as that
         ' stroking. Any exception gives False.
-        IsSegmentOnArc = False
+        IsPointOnArc = False
 
 
         Try
@@ -2207,7 +2207,7 @@ geomath_ReorderPolygonGeometry_err:
             objPoints = NOCreateComObject("GeoMedia.Points")
 
             If geomath_IntersectLineAndPolyline(objTempLine, objStrokeGeom, False, objPoints) > 0 Then
-                IsSegmentOnArc = True
+                IsPointOnArc = True
             End If
 
             NOReleaseComObject(objPoints)
