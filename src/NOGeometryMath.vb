@@ -2363,7 +2363,7 @@ geomath_ReorderPolygonGeometry_err:
 
             Dim dDist As Double
             Dim dAngle As Double
-            dAngle = 3.141592653589793
+            dAngle = Math.PI
 
 
             dDist = (originX - pointX) * (originX - pointX) + (originY - pointY) * (originY - pointY)
