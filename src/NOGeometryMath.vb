@@ -1642,7 +1642,6 @@ geomath_ProjectTwoPointsOnPolygon_err:
         Dim minDist As Double
         Dim geomComposite As Intergraph.GeoMedia.PBasic.CompositePolylineGeometry = Nothing
         Dim nearestPoint As Intergraph.GeoMedia.PBasic.point = Nothing
-        Dim dTolerance As Double
 
         If objPoly Is Nothing Then GoTo geomath_FindNearestPoint_exit
         If objSearchPoint Is Nothing Then GoTo geomath_FindNearestPoint_exit
@@ -1650,8 +1649,7 @@ geomath_ProjectTwoPointsOnPolygon_err:
         minDist = 9999999
 
         lThePolySearch = 1
-        dTolerance = 0.01
-        geomath.PositionalTolerance = dTolerance
+        geomath.PositionalTolerance = 0.01
 
         Do
             sTxt = "CompositePolylineGeometry test 1?"
