@@ -84,7 +84,7 @@ Module modGeom
                 Dim pGeometryStorageService As PClient.GeometryStorageService = Nothing
                 Dim CenterPointPipe As PPipe.CenterPointPipe
                 Dim recordset As PClient.GRecordset = Nothing
-                Dim notRecordset As PClient.GRecordset = Nothing
+                Dim outputRecordset As PClient.GRecordset = Nothing
                 Dim pStorage As Object = Nothing
                 Dim fields As GDO.GFields = Nothing
                 Dim srs As Object
@@ -110,8 +110,8 @@ Module modGeom
                 CenterPointPipe.InputRecordset = recordset
                 CenterPointPipe.InputGeometryFieldName = strGeomField
                 CenterPointPipe.OutputGeometryFieldName = "REPRPUNKT"
-                notRecordset = CenterPointPipe.OutputRecordset
-                fields = notRecordset.GFields
+                outputRecordset = CenterPointPipe.OutputRecordset
+                fields = outputRecordset.GFields
                 pField = fields("REPRPUNKT")
                 pGeometryStorageService.GetGeometry(pField, objRepresentationPoint)
 
@@ -128,8 +128,8 @@ Module modGeom
                 objRepresentationPoint = Nothing
                 modUtilGM.NOFinalReleaseComObject(recordset)
                 recordset = Nothing
-                modUtilGM.NOFinalReleaseComObject(notRecordset)
-                notRecordset = Nothing
+                modUtilGM.NOFinalReleaseComObject(outputRecordset)
+                outputRecordset = Nothing
                 modUtilGM.NOFinalReleaseComObject(CenterPointPipe)
                 CenterPointPipe = Nothing
                 modUtilGM.NOReleaseComObject(pGeometryStorageService)
@@ -244,7 +244,7 @@ Module modGeom
         Dim objFunctionalAttribute As Object
         Dim pGeometryStorageService As PClient.GeometryStorageService = Nothing
         Dim recordset As PClient.GRecordset = Nothing
-        Dim notRecordset As PClient.GRecordset = Nothing
+        Dim outputRecordset As PClient.GRecordset = Nothing
 
         pGeometryStorageService = Nothing
         objFunctionalAttribute = Nothing
@@ -304,38 +304,38 @@ Module modGeom
             .OutputFunctionalAttributes.Append(fa)
         End With
         nErr = 9
-        notRecordset = functionalAttributePipe.OutputRecordset
+        outputRecordset = functionalAttributePipe.OutputRecordset
 
         Dim funcGeoms As New Collection
         nErr = 10
-        If Not notRecordset Is Nothing Then
+        If Not outputRecordset Is Nothing Then
             nErr = 11
             ' MoveFirst on an empty output may raise, so that error is ignored and the BOF/EOF
             ' test below decides.
             On Error Resume Next
-            notRecordset.MoveFirst()
+            outputRecordset.MoveFirst()
             On Error GoTo LocalError
             nErr = 110
             ' BOF and EOF both true means no rows. The function then returns Nothing rather than
             ' an empty Collection.
-            If Not (notRecordset.BOF And notRecordset.EOF) Then
+            If Not (outputRecordset.BOF And outputRecordset.EOF) Then
                 pGeometryStorageService = CType(modUtilGM.NOCreateObject("GeoMedia.GeometryStorageService"), PClient.GeometryStorageService)
                 nErr = 12
-                notRecordset.MoveFirst()
+                outputRecordset.MoveFirst()
                 Dim flds As GDO.GFields = Nothing
                 Dim fld As GDO.GField = Nothing
 
                 ' Each output row adds one geometry, so one input can give several results.
-                While Not notRecordset.EOF
+                While Not outputRecordset.EOF
                     nErr = 13
-                    flds = notRecordset.GFields
+                    flds = outputRecordset.GFields
                     fld = flds(strResultField)
                     pGeometryStorageService.GetGeometry(fld, objFunctionalAttribute)
                     nErr = 14
                     funcGeoms.Add(objFunctionalAttribute)
                     nErr = 15
                     nErr = 16
-                    notRecordset.MoveNext()
+                    outputRecordset.MoveNext()
 
                 End While
                 modUtilGM.NOFinalReleaseComObject(fld)
@@ -360,8 +360,8 @@ lExit:
         CoordSysMgr = Nothing
         modUtilGM.NOFinalReleaseComObject(recordset)
         recordset = Nothing
-        modUtilGM.NOFinalReleaseComObject(notRecordset)
-        notRecordset = Nothing
+        modUtilGM.NOFinalReleaseComObject(outputRecordset)
+        outputRecordset = Nothing
         modUtilGM.NOReleaseComObject(pGeometryStorageService)
         pGeometryStorageService = Nothing
         Exit Function
