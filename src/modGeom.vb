@@ -239,7 +239,7 @@ Module modGeom
         Dim functionalAttributePipe As PDBPipe.FunctionalAttributesPipe
         Dim fa As PDBPipe.FunctionalAttribute
         Dim overriddenExpression As String
-        Dim strFunctionalAttributeNames As String
+        Dim strGeomField As String
 
         Dim objFunctionalAttribute As Object
         Dim pGeometryStorageService As PClient.GeometryStorageService = Nothing
@@ -265,12 +265,12 @@ Module modGeom
         End If
 
         srs = DirectCast(CType(CoordSysMgr, PCSS.DGMCoordSystemsMgr).CoordSystem, PCSS.DGMCoordSystem).GUID
-        strFunctionalAttributeNames = "Geometry"
+        strGeomField = "Geometry"
 
         nErr = 1
-        recordset = modRecordset.CreateInMemoryRS(strFunctionalAttributeNames, srs, 32, 2, "", 7)
+        recordset = modRecordset.CreateInMemoryRS(strGeomField, srs, 32, 2, "", 7)
         nErr = 2
-        If Not (modRecordset.UpdateInMemoryRS(recordset, strFunctionalAttributeNames, objGeometry, Nothing, "", "")) Then
+        If Not (modRecordset.UpdateInMemoryRS(recordset, strGeomField, objGeometry, Nothing, "", "")) Then
             GoTo lExit
         End If
         recordset.MoveFirst()
@@ -278,7 +278,7 @@ Module modGeom
         ' The expression is rewritten to name the in-memory field. For example
         ' "EXTERIOR(Input.Geometry)" becomes "EXTERIOR(Geometry)". Replace changes every
         ' occurrence.
-        overriddenExpression = Replace(strExpression, "Input.Geometry", strFunctionalAttributeNames)
+        overriddenExpression = Replace(strExpression, "Input.Geometry", strGeomField)
 
         fa = CType(modUtilGM.NOCreateObject("GeoMedia.FunctionalAttribute"), PDBPipe.FunctionalAttribute)
 
@@ -286,7 +286,7 @@ Module modGeom
 
         ' The output column is named FAGeometry, so it stays distinct from the input column
         ' Geometry.
-        Dim strResultField = "FA" + strFunctionalAttributeNames
+        Dim strResultField = "FA" + strGeomField
 
         nErr = 3
         With fa
