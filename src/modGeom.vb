@@ -736,8 +736,8 @@ LocalError:
     End Function
 
     ''' <summary>
-    ''' Returns Abs(radius) minus the square root of |radius² - absRadius²|, using the absRadius
-    ''' that GetArcChordInfo returns. For radius 5 and absRadius 4 the result is 5 - 3 = 2. Returns
+    ''' Returns Abs(radius) minus the square root of |radius² - dHalfChord²|, using the dHalfChord
+    ''' that GetArcChordInfo returns. For radius 5 and dHalfChord 4 the result is 5 - 3 = 2. Returns
     ''' -1 on error without showing a message.
     ''' </summary>
     Function GetArcPilhøyde(startX As Double, startY As Double,
@@ -778,16 +778,16 @@ LocalError:
             pCenterPoint = CType(modUtilGM.NOCreateComObject("GeoMedia.Point"), PBasic.point)
             pCenterNormal = CType(modUtilGM.NOCreateComObject("GeoMedia.Vector"), PBasic.Vector)
 
-            Dim absRadius As Double
-            pGeoMathService.GetArcChordInfo(pStartPoint, pEndPoint, pVector, greaterThanPi, absRadius, pCenterPoint, pCenterNormal)
-            pArcMidPoint = pGeoMathService.GetArcMidPoint(System.Math.Abs(radius), greaterThanPi, absRadius, pCenterPoint, pCenterNormal, pVector)
+            Dim dHalfChord As Double
+            pGeoMathService.GetArcChordInfo(pStartPoint, pEndPoint, pVector, greaterThanPi, dHalfChord, pCenterPoint, pCenterNormal)
+            pArcMidPoint = pGeoMathService.GetArcMidPoint(System.Math.Abs(radius), greaterThanPi, dHalfChord, pCenterPoint, pCenterNormal, pVector)
 
             Dim L1 As Double
             Dim rad2 As Double
             L1 = 0.0#
-            ' Abs keeps the square root defined when absRadius exceeds Abs(radius). When the two
+            ' Abs keeps the square root defined when dHalfChord exceeds Abs(radius). When the two
             ' are equal, L1 stays 0.
-            rad2 = System.Math.Abs(radius * radius - absRadius * absRadius)
+            rad2 = System.Math.Abs(radius * radius - dHalfChord * dHalfChord)
             If rad2 > 0.0# Then
                 L1 = System.Math.Sqrt(rad2)
             End If
@@ -858,9 +858,9 @@ LocalError:
             pCenterPoint = CType(modUtilGM.NOCreateComObject("GeoMedia.Point"), PBasic.point)
             pCenterNormal = CType(modUtilGM.NOCreateComObject("GeoMedia.Vector"), PBasic.Vector)
 
-            Dim absRadius As Double
-            pGeoMathService.GetArcChordInfo(pStartPoint, pEndPoint, pVector, greaterThanPi, absRadius, pCenterPoint, pCenterNormal)
-            pArcMidPoint = pGeoMathService.GetArcMidPoint(System.Math.Abs(radius), greaterThanPi, absRadius, pCenterPoint, pCenterNormal, pVector)
+            Dim dHalfChord As Double
+            pGeoMathService.GetArcChordInfo(pStartPoint, pEndPoint, pVector, greaterThanPi, dHalfChord, pCenterPoint, pCenterNormal)
+            pArcMidPoint = pGeoMathService.GetArcMidPoint(System.Math.Abs(radius), greaterThanPi, dHalfChord, pCenterPoint, pCenterNormal, pVector)
             arcPointX = pArcMidPoint.X
             arcPointY = pArcMidPoint.Y
 
