@@ -791,9 +791,7 @@ LocalError:
             If rad2 > 0.0# Then
                 L1 = System.Math.Sqrt(rad2)
             End If
-            Dim dPilhøyde As Double
-            dPilhøyde = System.Math.Abs(radius) - L1
-            GetArcPilhøyde = dPilhøyde
+            GetArcPilhøyde = System.Math.Abs(radius) - L1
         Catch ex As Exception
             ' Errors are signalled only by -1, so callers must test for it.
             GetArcPilhøyde = -1.0#
