@@ -103,9 +103,9 @@ Module modSnap
         Dim curSnapToGeom As Object = Nothing
         Dim curSnapToPnt As point = Nothing
         Dim GMPointGeometry As PointGeometry
-        Dim Master0 As Double
-        Dim Master2 As Integer
-        Dim Master3 As Integer
+        Dim minSnapDist As Double
+        Dim snapInfo1 As Integer
+        Dim snapInfo2 As Integer
         Dim rowNum As Integer
         Dim SnapLoc As Integer
         Dim SnapTolerance As Double
@@ -133,13 +133,13 @@ Module modSnap
         Dim bSnapToLoc As Boolean
         Dim retSnapDist As Double
         bSnapToLoc = False
-        Master2 = 0
-        Master3 = 0
+        snapInfo1 = 0
+        snapInfo2 = 0
         SnapLoc = 0
         SnapTolerance = 0.00001 'Dette er definert at man må ha snap, Null dist gir ikke snap, men en variabel til slik at man finner nærmeste
 
 
-        Master0 = 1.0E+25
+        minSnapDist = 1.0E+25
         GMLocatedObjectsCollection.Clear()
         g_objSmartLocSrvc.PixelTolerance = pixelLocateDistance
         g_objSmartLocSrvc.Locate(GMPointGeometry, MapView, GMLocatedObjectsCollection)
@@ -168,10 +168,10 @@ Module modSnap
             ' feature being snapped to.
             GMLocatedObject.Recordset.Bookmark = GMLocatedObject.Bookmark
 
-            If mobjSnapSvc.SnapToLocatedObject(GMLocatedObject, InputPoint, curRSKeys, curSnapToGeom, curSnapToPnt, snapTypeCode, retSnapDist, Master2, Master3) Then
-                If (retSnapDist < Master0 Or bSnapToLoc) Then
+            If mobjSnapSvc.SnapToLocatedObject(GMLocatedObject, InputPoint, curRSKeys, curSnapToGeom, curSnapToPnt, snapTypeCode, retSnapDist, snapInfo1, snapInfo2) Then
+                If (retSnapDist < minSnapDist Or bSnapToLoc) Then
                     SnapLoc = snapTypeCode
-                    Master0 = retSnapDist
+                    minSnapDist = retSnapDist
                     retSnapPnt.X = curSnapToPnt.X
                     retSnapPnt.Y = curSnapToPnt.Y
                     retSnapPnt.Z = curSnapToPnt.Z
