@@ -38,26 +38,26 @@ Module modSnap
     Public Function GetWorldToleranceSnap() As Double
         Dim retValue As Double
         Dim vPixel As Object = Nothing
-        Dim WindowX1 As Double
-        Dim WindowY1 As Double
-        Dim WindowX2 As Double
-        Dim WindowY2 As Double
+        Dim WorldX1 As Double
+        Dim WorldY As Double
+        Dim WorldX2 As Double
+        Dim WorldZ As Double
         retValue = 0
         If Not (gobjGeoApp Is Nothing) Then
             Try
                 Dim tol As Integer = GetPixelToleranceSnap()
                 Dim curMapWindow As Intergraph.GeoMedia.GeoMedia.MapWindow = gobjGeoApp.ActiveWindow
                 Dim curMapView As GMMapView = curMapWindow.MapView
-                ' Only the X results are used. WindowY1 and WindowY2 are scratch outputs, and the
+                ' Only the X results are used. WorldY and WorldZ are scratch outputs, and the
                 ' tolerance assumes the same scale along X and Y.
-                curMapView.WindowToWorld(0, 0, WindowX1, WindowY1, WindowY2)
-                curMapView.WindowToWorld(tol, 0, WindowX2, WindowY1, WindowY2)
+                curMapView.WindowToWorld(0, 0, WorldX1, WorldY, WorldZ)
+                curMapView.WindowToWorld(tol, 0, WorldX2, WorldY, WorldZ)
                 NOReleaseComObject(curMapView)
                 curMapView = Nothing
                 NOReleaseComObject(curMapWindow)
                 curMapWindow = Nothing
                 'Return absolute value of the x distances
-                retValue = Math.Abs(WindowX2 - WindowX1)
+                retValue = Math.Abs(WorldX2 - WorldX1)
             Catch ex As Exception
                 MsgBox(ex.Message + vbLf + ex.StackTrace, vbOKOnly, "modSnap.GetWorldToleranceSnap")
             End Try
