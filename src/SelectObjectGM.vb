@@ -113,8 +113,8 @@ Public Class SelectObjectGM
     ' Keeps the cursor's world position, locates the objects there and restarts the rest timer.
     Private Sub OnMapViewMouseMove(ByVal X As Integer, ByVal Y As Integer) Handles m_objMapView.MouseMove
         If _ignoreMouseEvents Then Return
-        Dim dblWindowNum As Double
-        m_objMapView.WindowToWorld(X, Y, m_worldX, m_worldY, dblWindowNum)
+        Dim dblWorldZ As Double
+        m_objMapView.WindowToWorld(X, Y, m_worldX, m_worldY, dblWorldZ)
         Dim objLocatePoint As PointGeometry = CType(NOCreateComObject("GeoMedia.PointGeometry"), PointGeometry)
         objLocatePoint.Origin.X = m_worldX
         objLocatePoint.Origin.Y = m_worldY
@@ -160,20 +160,20 @@ Public Class SelectObjectGM
                     Dim dblMaxWorldX As Double = Nothing
                     Dim dblMinWorldY As Double = Nothing
                     Dim dblMaxWorldY As Double = Nothing
-                    Dim dblWindowX As Double = Nothing
-                    Dim dblWindowY As Double = Nothing
+                    Dim dblMinWorldZ As Double = Nothing
+                    Dim dblMaxWorldZ As Double = Nothing
 
-                    objMapView.GetRange(dblMinWorldX, dblMinWorldY, dblWindowX, dblMaxWorldX, dblMaxWorldY, dblWindowY)
+                    objMapView.GetRange(dblMinWorldX, dblMinWorldY, dblMinWorldZ, dblMaxWorldX, dblMaxWorldY, dblMaxWorldZ)
 
                     Dim dblCurrentWorldX As Double
                     Dim dblCurrentWorldY As Double
-                    Dim dblCurrentWindowNum As Double
+                    Dim dblCurrentWorldZ As Double
 
                     ' WindowToWorld expects map view client coordinates, so the screen point is
                     ' converted first.
                     Win32API.ScreenToClient(CInt(lhWnd), pMouse)
 
-                    objMapView.WindowToWorld(pMouse.x, pMouse.y, dblCurrentWorldX, dblCurrentWorldY, dblCurrentWindowNum)
+                    objMapView.WindowToWorld(pMouse.x, pMouse.y, dblCurrentWorldX, dblCurrentWorldY, dblCurrentWorldZ)
 
                     ' The tooltip is shown only when the cursor's world position lies within the
                     ' range the view reports.
