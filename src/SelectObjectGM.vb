@@ -171,7 +171,7 @@ Public Class SelectObjectGM
 
                     ' WindowToWorld expects map view client coordinates, so the screen point is
                     ' converted first.
-                    Win32API.ScreenToClient(CInt(lhWnd), pMouse)
+                    Win32API.ScreenToClient(lhWnd, pMouse)
 
                     objMapView.WindowToWorld(pMouse.x, pMouse.y, dblCurrentWorldX, dblCurrentWorldY, dblCurrentWorldZ)
 
