@@ -95,7 +95,7 @@ Module modSnap
     Public Function SnapToLocatedObject(MapView As GMMapView, _
         InputPoint As point, pixelLocateDistance As Integer, _
         ByRef retSnapPnt As point, ByRef retSnapType As Integer, _
-        Optional vectorSnapTypes As Integer = 1023) As Boolean
+        Optional vectorSnapTypes As Integer = EnableSnapTypeConstants.gmssAllSnaps) As Boolean
 
         Dim GMLocatedObject As Object = Nothing
         Dim GMLocatedObjectsCollection As LocatedObjectsCollection
