@@ -219,7 +219,7 @@ Public Module modDisplayFeature
         Catch ex As Exception
             ' Errors are shown in a message box and not rethrown, so the caller cannot tell
             ' whether the layer was added.
-            MsgBox(ex.Message, 0, "modDisplayFeature.DisplayGRecordset")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "modDisplayFeature.DisplayGRecordset")
         Finally
 
             ' The caller keeps ownership of oStyle, so the style is released only when it was
@@ -356,7 +356,7 @@ Public Module modDisplayFeature
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message, 0, "modDisplayFeature.AddtoQueryFolder")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "modDisplayFeature.AddtoQueryFolder")
         Finally
             If Not objappendQuery Is Nothing Then
                 NOFinalReleaseComObject(objappendQuery)
@@ -530,7 +530,7 @@ Public Module modDisplayFeature
 
         Catch ex As Exception
             ' On an error before iReturnIndex is set the function returns 0.
-            MsgBox(ex.Message + vbLf + ex.StackTrace, 0, "modDisplayFeature.RemoveFromLegend")
+            MsgBox(ex.Message + vbLf + ex.StackTrace, MsgBoxStyle.OkOnly, "modDisplayFeature.RemoveFromLegend")
         Finally
             If Not objProperty Is Nothing Then
                 NOFinalReleaseComObject(objProperty)
@@ -734,7 +734,7 @@ Public Module modDisplayFeature
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message, 0, "modDisplayFeature.ReopenRSLegendEntry")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "modDisplayFeature.ReopenRSLegendEntry")
         Finally
 
             NOFinalReleaseComObject(objProperty)
@@ -849,7 +849,7 @@ Public Module modDisplayFeature
 
             End If
         Catch ex As Exception
-            MsgBox(ex.Message, 0, "modDisplayFeature.CreateLegendGroup")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "modDisplayFeature.CreateLegendGroup")
         Finally
             If Not objLegendEntry Is Nothing Then
                 NOFinalReleaseComObject(objLegendEntry)
@@ -902,7 +902,7 @@ Public Module modDisplayFeature
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message, 0, "modDisplayFeature.RemoveLegendGroup")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "modDisplayFeature.RemoveLegendGroup")
         Finally
             NOFinalReleaseComObject(objLegendEntry)
             If Not objLegendEntry Is Nothing Then
@@ -945,7 +945,7 @@ Public Module modDisplayFeature
             objPV.Value = val
             retVal = True
         Catch ex As Exception
-            MsgBox(ex.Message & vbCrLf & "StackTrace:" & ex.StackTrace, 0, "modDisplayFeature.AppendLegendEntryExtendedProperty")
+            MsgBox(ex.Message & vbCrLf & "StackTrace:" & ex.StackTrace, MsgBoxStyle.OkOnly, "modDisplayFeature.AppendLegendEntryExtendedProperty")
         Finally
             If Not objPV Is Nothing Then
                 NOFinalReleaseComObject(objPV)
