@@ -79,11 +79,11 @@ Imports Intergraph.GeoMedia.MapviewLib
     End Sub
 
     Public Sub SetDefaultMarkLines()
-        mlLinearBackColor = CInt(&H8D)
+        mlLinearBackColor = &H8D
         miLinearBackStyle = 0
         mdLinearBackWidth = 5
-        mlLinearColor = CInt(&H8D)
-        mlLinearForeColor = CInt(&H8D)
+        mlLinearColor = &H8D
+        mlLinearForeColor = &H8D
         miLinearForeStyle = 0
         mdLinearForeWidth = 5
         miLinearLineStyle = 0
@@ -298,7 +298,7 @@ L2:
         mobjAreaStyle.ForeColor = mlAreaForeColor
         mobjAreaStyle.HatchSpacing = mdAreaHatchSpacing
         mobjAreaStyle.HatchWidth = mdHatchWidth
-        objLinearStyle = DirectCast(mobjAreaStyle.Boundary, LinearStyle)
+        objLinearStyle = mobjAreaStyle.Boundary
         objLinearStyle.BackColor = mlLinearBackColor
         objLinearStyle.BackStyle = miLinearBackStyle
         objLinearStyle.BackWidth = mdLinearBackWidth
