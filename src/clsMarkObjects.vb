@@ -589,7 +589,6 @@ L0:
 
         Dim objGeom As Object = Nothing
 
-        Dim objStorage As Object = Nothing
         ' This run uses its own storage service and releases it in Finally, leaving mobjGSS
         ' untouched.
         Dim gss = DirectCast( _
@@ -608,8 +607,8 @@ L0:
                     ' flag, so SetCancelMark(False) has to be called before a new run once a
                     ' cancel has been seen.
                     If mbCancelMark = False Then
-                        gss.GetGeometry(.GFields(sGeomFieldName), objStorage)
-                        MarkGeometry(objStorage, False)
+                        gss.GetGeometry(.GFields(sGeomFieldName), objGeom)
+                        MarkGeometry(objGeom, False)
                         lCountDown = lCountDown + 1
                         StatMess(lCountDown & " av " & NoOfObj & " er merket.")
                         .MoveNext()
@@ -644,7 +643,7 @@ L0:
         Finally
             NOFinalReleaseComObject(gss)
             NOFinalReleaseComObject(objTRS)
-            objStorage = Nothing
+            objGeom = Nothing
             objLib = Nothing
             objTRS = Nothing
         End Try
