@@ -45,7 +45,7 @@ Public Module modLegend
 
             ' Legend entries are indexed from 1.
             For i = 1 To mLegendEntries.Count
-                mLegendEntry = CType(mLegendEntries(i), PView.LegendEntry)
+                mLegendEntry = mLegendEntries(i)
                 mPipeRS = mLegendEntry.InputRecordset
                 mCSSTypePipe = Nothing
                 Try
