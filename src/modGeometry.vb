@@ -742,7 +742,6 @@ PROC_ERR:
 
     End Sub
 
-    'UPGRADE_NOTE: x ble oppgradert til x_Renamed. Klikk for mer inf.
     ''' <summary>
     ''' Finn retningen mellom to punkter
     ''' </summary>
@@ -756,7 +755,7 @@ PROC_ERR:
     ''' </history>
     Function LineDirection(ByVal StartPt As point, ByVal EndPt As point) As Double
 
-        Dim x_Renamed As Double
+        Dim x As Double
         Dim y As Double
         Dim Geomath As Intergraph.GeoMedia.GeoMathSvc.GeoMathService
 
@@ -765,9 +764,9 @@ PROC_ERR:
 
         ' The result is in degrees from the positive X axis, counterclockwise, in the range
         ' -180..180. Example: (0,0) to (0,5) gives 90, and (0,0) to (-1,-1) gives -135.
-        x_Renamed = EndPt.X - StartPt.X
+        x = EndPt.X - StartPt.X
         y = EndPt.Y - StartPt.Y
-        LineDirection = Geomath.RadiansToDegreesConversionFactor * CDbl(Atn2(y, x_Renamed))
+        LineDirection = Geomath.RadiansToDegreesConversionFactor * CDbl(Atn2(y, x))
         NOReleaseComObject(Geomath)
 
 
