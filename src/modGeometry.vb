@@ -30,9 +30,9 @@ Public Module modGeometry
     ''' Hent første og siste punkt i en line geometri
     ''' </summary>
     ''' <param name="LinearGeometry">Intergraph Geometry</param>
-    ''' <param name="dXceStart">Start x</param>
-    ''' <param name="dYceStart">Start y</param>
-    ''' <param name="dZceStart">Start z</param>
+    ''' <param name="dXstart">Start x</param>
+    ''' <param name="dYstart">Start y</param>
+    ''' <param name="dZStart">Start z</param>
     ''' <param name="dXend">Slutt x</param>
     ''' <param name="dYend">Slutt y</param>
     ''' <param name="dZend">Slutt z</param>
@@ -46,8 +46,8 @@ Public Module modGeometry
         ' dXmid, dYmid and dZmid scratch values and are discarded.
         On Error GoTo PROC_ERR
 
-        Dim dXceStartComp As Object
-        Dim dXendComp As Object
+        Dim objStartComp As Object
+        Dim objEndComp As Object
         Dim dXmid As Double
         Dim dYmid As Double
         Dim dZmid As Double
@@ -98,10 +98,10 @@ Public Module modGeometry
         ElseIf TypeOf LinearGeometry Is CompositePolylineGeometry Then
             iOK = 5
             'CompositeLineString
-            dXceStartComp = CType(LinearGeometry, CompositePolylineGeometry).Item(1)
-            GetEndPoints(dXceStartComp, dXstart, dYstart, dZStart, dXmid, dYmid, dZmid)
-            dXendComp = CType(LinearGeometry, CompositePolylineGeometry).Item(CType(LinearGeometry, CompositePolylineGeometry).Count)
-            GetEndPoints(dXendComp, dXmid, dYmid, dZmid, dXend, dYend, dZend)
+            objStartComp = CType(LinearGeometry, CompositePolylineGeometry).Item(1)
+            GetEndPoints(objStartComp, dXstart, dYstart, dZStart, dXmid, dYmid, dZmid)
+            objEndComp = CType(LinearGeometry, CompositePolylineGeometry).Item(CType(LinearGeometry, CompositePolylineGeometry).Count)
+            GetEndPoints(objEndComp, dXmid, dYmid, dZmid, dXend, dYend, dZend)
         Else
             ' Unsupported types show a message and leave X and Y at zero.
             MsgBox("Ulovlig geometritype i GetEndPoints: " & TypeName(LinearGeometry), MsgBoxStyle.Exclamation, "modGeometry.GetEndPoints")
