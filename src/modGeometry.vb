@@ -1290,7 +1290,7 @@ PROC_ERR:
 
         Dim fTopo As Intergraph.GeoMedia.Topology.TopoFactory = Nothing
         Dim objGeoService As GeometryStorageService = Nothing
-        Dim bError As Object = True
+        Dim varGeometry As Object = True
         Dim iGroup As Integer
         Dim varBlob As Object = Nothing
         Dim varResult As Object = Nothing
@@ -1346,10 +1346,10 @@ PROC_ERR:
         ' The merged blob is already held in varBlob, so the factory can be cleared before the
         ' blob is read back.
         fTopo.ClearAll()
-        objGeoService.StorageToGeometry(varBlob, bError)
-        varResult = bError
+        objGeoService.StorageToGeometry(varBlob, varGeometry)
+        varResult = varGeometry
         ' Cleared so that the release below does not reach the geometry being returned.
-        bError = Nothing
+        varGeometry = Nothing
 
 ' After an error varResult stays Nothing, and that is what the caller receives.
 PROC_EXIT:
@@ -1359,7 +1359,7 @@ PROC_EXIT:
         NOReleaseComObject(fTopo)
         NOReleaseComObject(objTopoSystem)
         NOReleaseComObject(objGeoService)
-        NOReleaseComObject(bError)
+        NOReleaseComObject(varGeometry)
 
         Return varResult
 
