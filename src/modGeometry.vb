@@ -688,7 +688,7 @@ PROC_ERR:
         dx = startPoint.X - endPoint.X
         dy = startPoint.Y - endPoint.Y
         dz = startPoint.Z - endPoint.Z
-        Length = CDbl(Math.Sqrt(dx ^ 2 + dy ^ 2 + dz ^ 2))
+        Length = Math.Sqrt(dx ^ 2 + dy ^ 2 + dz ^ 2)
 
         SegmentLength = Length
 
@@ -1015,7 +1015,7 @@ PROC_EXIT:
                     ' from (0,0) via (3,4) to (3,10) with dLength 8, the first leg adds 5. The
                     ' second leg of 6 would pass 8, so 3/6 of it is used and the last point is
                     ' (3,7).
-                    dLengthPoint = CDbl(Math.Sqrt(dx ^ 2 + dy ^ 2))
+                    dLengthPoint = Math.Sqrt(dx ^ 2 + dy ^ 2)
                     If dLengthSum + dLengthPoint > dLength Then
                         dLengthRest = dLength - dLengthSum
                         GetSegment.Points.Add(MakePoint(dxFrom + (.X - dxFrom) * dLengthRest / dLengthPoint, _
