@@ -680,7 +680,6 @@ PROC_ERR:
         Dim dx As Double
         Dim dy As Double
         Dim dz As Double
-        Dim Length As Double
 
         ' Z is included, so this is a 3D length. A caller that wants a plan distance must make Z
         ' equal first, as ProjectPointToLinearGeometry does. Example: (0,0,0) to (3,4,12) gives
@@ -688,9 +687,7 @@ PROC_ERR:
         dx = startPoint.X - endPoint.X
         dy = startPoint.Y - endPoint.Y
         dz = startPoint.Z - endPoint.Z
-        Length = Math.Sqrt(dx ^ 2 + dy ^ 2 + dz ^ 2)
-
-        SegmentLength = Length
+        SegmentLength = Math.Sqrt(dx ^ 2 + dy ^ 2 + dz ^ 2)
 
     End Function
 
