@@ -1371,7 +1371,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
                 fieldtype = sfs(i).Type
                 ' Fields whose source Type is 32 or 33 are copied only when copygeometries is
                 ' True. Every other matched field is always copied.
-                If copygeometries Or Not (fieldtype = 32 Or fieldtype = 33) Then
+                If copygeometries Or Not (fieldtype = FieldTypeConstants.gdbSpatial Or fieldtype = FieldTypeConstants.gdbGraphic) Then
                     sf = sfs(i)
                     gf.Value = sf.Value
                 End If
