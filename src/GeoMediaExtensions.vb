@@ -1497,7 +1497,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         ' The document is released after the folder is taken. The folder is returned unreleased,
         ' and the caller owns it.
         geoDoc = CType(application.Document, GeoMedia.Document)
-        queryFolder = CType(geoDoc.QueryFolder, PDBPipe.QueryFolder)
+        queryFolder = geoDoc.QueryFolder
 
         If geoDoc IsNot Nothing Then
             NOReleaseComObject(geoDoc)
@@ -1515,7 +1515,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         Dim geoDoc As GeoMedia.Document
 
         geoDoc = CType(application.Document, GeoMedia.Document)
-        coordSystemsmgr = CType(geoDoc.CoordSystemsMgr, PCSS.CoordSystemsMgr)
+        coordSystemsmgr = geoDoc.CoordSystemsMgr
         Dim returnValue As PCSS.CoordSystem
         returnValue = coordSystemsmgr.CoordSystem
         NOReleaseComObject(coordSystemsmgr)
