@@ -1333,8 +1333,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
     <Runtime.CompilerServices.Extension()> _
     Public Function PrimaryGeometryFieldName(ByVal rs As GRecordset) As String
         ' The empty-name fallbacks in this module all rely on this lookup.
-        Dim fieldname As String = Gardeto.WinMap.Felles.modRecordset.GetGeometryFieldNameFromRS(rs)
-        Return fieldname
+        Return Gardeto.WinMap.Felles.modRecordset.GetGeometryFieldNameFromRS(rs)
     End Function
     ''' <summary>
     ''' Copies field values by name from source into destination. Source fields with no same-named
