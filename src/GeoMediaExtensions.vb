@@ -1420,23 +1420,23 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
     <Runtime.CompilerServices.Extension()> _
     Public Function CoordSystem(ByVal rs As GRecordset) As PCSS.CoordSystem
         Dim returnValue As PCSS.CoordSystem
-        Dim rasterCoordRS As GRecordset
+        Dim coordSystemRS As GRecordset
         returnValue = New PCSS.CoordSystem
-        rasterCoordRS = DirectCast(rs.GFields.Item(rs.PrimaryGeometryFieldName).GetExtension("CoordSystem"), GRecordset)
+        coordSystemRS = DirectCast(rs.GFields.Item(rs.PrimaryGeometryFieldName).GetExtension("CoordSystem"), GRecordset)
 
         ' Convert the record values of the coordinate system recordset into
         ' an array suitable for passing to the coordinate system method:
-        Dim rowValues(rasterCoordRS.GFields.Count - 1) As Object
+        Dim rowValues(coordSystemRS.GFields.Count - 1) As Object
         Dim columnNumber As Integer
         ' Values are copied in column order 0 to Count - 1, so the array order is the recordset's
         ' field order.
-        For columnNumber = 0 To rasterCoordRS.GFields.Count - 1
-            rowValues(columnNumber) = rasterCoordRS.GFields.Item(columnNumber).Value
+        For columnNumber = 0 To coordSystemRS.GFields.Count - 1
+            rowValues(columnNumber) = coordSystemRS.GFields.Item(columnNumber).Value
         Next
 
         ' Load it into the coordinate system object:
         returnValue.LoadFromGCoordSystemTableRowFormat(rowValues)
-        NOReleaseComObject(rasterCoordRS)
+        NOReleaseComObject(coordSystemRS)
         Return returnValue
     End Function
 #End Region
