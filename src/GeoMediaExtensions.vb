@@ -1293,7 +1293,7 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
         If rs Is Nothing Then
             Return True
         End If
-        Dim r As Boolean
+        Dim b As Boolean
         Dim e As Boolean
         Try
             ' A failure reading EOF or BOF is rethrown unchanged instead of being taken as empty.
@@ -1302,11 +1302,11 @@ Public Function GetGField(ByVal rs As GDO.GRecordset, ByVal fieldname As String)
             Throw
         End Try
         Try
-            r = rs.BOF
+            b = rs.BOF
         Catch ex As Exception
             Throw
         End Try
-        Return e And r
+        Return e And b
     End Function
     ''' <summary>
     ''' Compares the recordset's feature class name against each candidate without regard to case.
