@@ -159,9 +159,9 @@ Imports Intergraph.GeoMedia.MapviewLib
         Dim objStorage As Object
         Dim objGeom As Object
 
-        ' Until the switch below, errors show a message and then jump to the cleanup at L0. After
-        ' it, errors while reading or blinking the geometry go straight to L0 without a message.
-        On Error GoTo L2
+        ' Until the switch below, errors show a message and then jump to CleanUp. After
+        ' it, errors while reading or blinking the geometry go straight to CleanUp without a message.
+        On Error GoTo ErrorHandler
 
         Dim objLib As New clsRSUtil()
         objGeom = Nothing
@@ -173,9 +173,9 @@ Imports Intergraph.GeoMedia.MapviewLib
         Dim objERS As GRecordset = TransformRS(mobjGeomEditService.MapView, objRS, strGeomField)
 
         With objERS
-            If .EOF And .BOF Then GoTo L0
+            If .EOF And .BOF Then GoTo CleanUp
 
-            On Error GoTo L0
+            On Error GoTo CleanUp
 
             objStorage = .GFields(strGeomField).Value
             mobjGSS.StorageToGeometry(objStorage, objGeom)
@@ -183,7 +183,7 @@ Imports Intergraph.GeoMedia.MapviewLib
             BlinkGeometry(objGeom, False)
         End With
 
-L0:
+CleanUp:
 
         NOFinalReleaseComObject(objERS)
         NOFinalReleaseComObject(objGeom)
@@ -194,9 +194,9 @@ L0:
 
         Exit Sub
 
-L2:
+ErrorHandler:
         MsgBox(Err.Description, , "NISCableAttributes.clsMarkObjects.RS_BlinkCurrent")
-        GoTo L0
+        GoTo CleanUp
     End Sub
 
     'Marker geometrien fra Gjeldende post i RS
@@ -327,7 +327,7 @@ L2:
     End Sub
 
     Private Sub FillPointStyle()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         ' When one property fails, a message is shown and the properties after it keep their old
         ' values.
@@ -342,7 +342,7 @@ L2:
 
         Exit Sub
 
-L0:
+ErrorHandler:
         MsgBox(Err.Description, , "NISConnAttributes.clsMarkObjects.FillPointStyle")
     End Sub
 
@@ -757,7 +757,7 @@ L0:
     ''' </summary>
     Public Function MakeLinearStyleDefinition(Optional ByVal lColor As Int64 = 35) As PView.StyleDefinition
         'create a StyleDefinition object
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
 
         Dim objStyleDef As PView.StyleDefinition = Nothing
         Dim objStyleService As PView.StyleService = New PView.StyleServiceClass()
@@ -777,13 +777,13 @@ L0:
         'return StyleDefinition
         MakeLinearStyleDefinition = objStyleDef
 
-L0:
+CleanUp:
         objStyleDef = Nothing
         Exit Function
 
-L1:
+ErrorHandler:
         MsgBox(Err.Description, , "modStyles.MakeLinearStyleDefinition")
-        Resume L0
+        Resume CleanUp
     End Function
 
 #End Region

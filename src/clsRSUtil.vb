@@ -17,7 +17,7 @@ Public Class clsRSUtil
         Dim strFieldname As String = Nothing
         Dim objEPS As ExtendedPropertySet = Nothing
 
-        ' This replaces the GoTo ErrorHandler handler, so from here on errors are skipped. A failed property
+        ' This replaces On Error GoTo ErrorHandler, so from here on errors are skipped. A failed property
         ' lookup just leaves the name empty and leads to the field scan below.
         On Error Resume Next
         If objRS IsNot Nothing Then
